@@ -513,6 +513,21 @@ Public Class CLS_gMaestraSAT_DAL
     End Function
 
     ''' <summary>
+    ''' Writes Cancelado and AcuseCancelado of a CFDI back to the table that the last GetCFDIByUUID
+    ''' of this instance read it from (the SAT master, or gMaestra after a fallback).
+    ''' </summary>
+    Public Sub Save(gMaestraInfo As CLS_gMaestraInfo)
+        Try
+            Dim bookDAL As New CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA With {.ConnectionString = ConnectionString}
+            Dim FieldNames As CLS_gMaestraInfo.FieldNames = If(HeaderTableName = bookDAL.GetHeaderTableName(BookName), New CLS_gMaestraSATFieldNames, New CLS_gMaestraInfo.FieldNames)
+            Dim sql As String = String.Format("UPDATE {0} SET {1} = @Cancelado, {2} = @Acuse WHERE {3} = @Id", HeaderTableName, FieldNames.Cancelado, FieldNames.AcuseCancelado, FieldNames.ID)
+            SqlHelper.ExecuteNonQuery(sql, ConnectionString, New Dictionary(Of String, Object) From {{"@Cancelado", gMaestraInfo.Cancelado}, {"@Acuse", gMaestraInfo.AcuseCancelado}, {"@Id", gMaestraInfo.ID}})
+        Catch ex As Exception
+            Throw New Exception(String.Format("Save: {0}", ex.Message))
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Returns True only for a value that is neither DBNull nor blank when read as text. Nothing
     ''' gives False, and a numeric 0 gives True.
     ''' </summary>
