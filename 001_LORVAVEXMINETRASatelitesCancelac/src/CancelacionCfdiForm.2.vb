@@ -69,7 +69,7 @@ Partial Public Class CancelacionCfdiForm
 
         ' The year and month are read before the load handler runs and written back after it, so
         ' the search uses the user's choice and not whatever the handler leaves in the controls.
-        xCNC100010_Load(Me, New EventArgs())
+        CancelacionCfdiForm_Load(Me, New EventArgs())
 
         AnioSpinEdit.EditValue = yearNumeric
         MonthComboBoxEdit.SelectedItem = titleMonth

@@ -100,7 +100,7 @@ Partial Public Class CancelacionCfdiForm
     ''' fields and appends one detail row per call. Repeated calls for the same UUID therefore build
     ''' up detail history, while the header reflects only the latest call.
     ''' </summary>
-    Private Sub RegistrarCancelacionPendiente(gMaestraInfo As CLS_gMaestraInfo, eEstatusCancelacion As CLS_ComprobanteInfo.eEstatusCancelacion, ePSECFDI As CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI, EmailEmisor As String, EmailReceptor As String, TipoComprobante As String, cfdiStatusInfo As CFDLib.Bussines.FacturaHandler.CfdiStatusInfo, serieInfo As CLS_SerieInfo, folio As Int64, motivoCancelacionSAT As String, UUIDSustitucionSAT As String, folioCancelacionInterna As String, motivoCancelacionInterna As String)
+    Private Sub RegistrarCancelacionPendiente(gMaestraInfo As CLS_gMaestraInfo, eEstatusCancelacion As CLS_ComprobanteInfo.eEstatusCancelacion, ePSECFDI As CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI, EmailEmisor As String, EmailReceptor As String, TipoComprobante As String, cfdiStatusInfo As CFDLib.Bussines.FacturaHandler.CfdiStatusInfo, serieInfo As Facturak.EntityObjects.CLS_SerieInfo, folio As Int64, motivoCancelacionSAT As String, UUIDSustitucionSAT As String, folioCancelacionInterna As String, motivoCancelacionInterna As String)
 
         Try
 

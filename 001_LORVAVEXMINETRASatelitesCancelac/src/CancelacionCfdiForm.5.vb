@@ -113,7 +113,7 @@ Partial Public Class CancelacionCfdiForm
                                 FileAttachInfo = FileAttachBAL.GetFileAttach(gMaestraInfo.IdPDF, True)
                                 If FileAttachInfo IsNot Nothing Then
                                     If FileAttachInfo.Id > 0 Then
-                                        CLS_FileAccess.WriteFile(strFullPath, FileAttachInfo.FileData)
+                                        LORVAVEX.PROCNASA.BusinessLayer.CLS_FileAccess.WriteFile(strFullPath, FileAttachInfo.FileData)
                                         CLS_BitacoraBAL.PushBitacora("Descargas de PDF", String.Format("{0}{1}.xml", gMaestraInfo.Serie, gMaestraInfo.Folio), "", 0, "Descarga OK", gMaestraInfo.TipoComprobante, "")
                                     End If
                                 End If

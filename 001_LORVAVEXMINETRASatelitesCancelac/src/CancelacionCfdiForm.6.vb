@@ -18,6 +18,33 @@ Partial Public Class CancelacionCfdiForm
     Inherits LORVAVEX.MINETRA.WinForms.eBookGeneralRibbonForm
 
 #Region "Grid Check Selector Row(GridCheckBoxRowSelector)"
+    ''' <summary>The data rows checked in the grid's check-box column, in the order of their row handles.</summary>
+    Private Class GridCheckBoxRowSelector
+        Private ReadOnly m_View As DevExpress.XtraGrid.Views.Grid.GridView
+
+        Public Sub New(view As DevExpress.XtraGrid.Views.Grid.GridView)
+            m_View = view
+        End Sub
+
+        Private Function SelectedDataRows() As Integer()
+            Return m_View.GetSelectedRows().Where(Function(handle) Not m_View.IsGroupRow(handle)).OrderBy(Function(handle) handle).ToArray()
+        End Function
+
+        Public ReadOnly Property SelectedCount As Integer
+            Get
+                Return SelectedDataRows().Length
+            End Get
+        End Property
+
+        ''' <summary>The row object (a DataRowView for a DataTable source) of the index-th checked row.</summary>
+        Public Function GetSelectedRow(index As Integer) As Object
+            Return m_View.GetRow(SelectedDataRows()(index))
+        End Function
+
+        Public Sub ClearSelection()
+            m_View.ClearSelection()
+        End Sub
+    End Class
 #End Region
 
 #Region "Members"

@@ -528,8 +528,8 @@ Partial Public Class CancelacionResponseForm
                 vMGCFacturak = New LORVAVEX.MINETRA.CoreFoundation.eBOOK.BusinessLayer.Facturak.CLS_GeneralConfigBAL
                 GeneralConfig = vMGCFacturak.LoadGeneralConfiguracion()
 
-                Dim projectIdDic As Dictionary(Of MOD_Funciones.eCFDModules, Integer) = New Dictionary(Of MOD_Funciones.eCFDModules, Integer)
-                projectIdDic.Add(MOD_Funciones.eCFDModules.Guardata, GeneralConfig.IdGuardataProject)
+                Dim projectIdDic As Dictionary(Of eDocNET.MOD_Funciones.eCFDModules, Integer) = New Dictionary(Of eDocNET.MOD_Funciones.eCFDModules, Integer)
+                projectIdDic.Add(eDocNET.MOD_Funciones.eCFDModules.Guardata, GeneralConfig.IdGuardataProject)
                 ' The wait form is closed before the format is shown.
                 If SplashScreenManager.IsSplashFormVisible Then
                     SplashScreenManager.CloseWaitForm()
@@ -537,7 +537,7 @@ Partial Public Class CancelacionResponseForm
 
                 ' The module depends on the mode: Facturak for client reception,
                 ' Facturak_Cancelaciones for suppliers.
-                MOD_Funciones.VerFormato(projectIdDic, UUID, CInt(ComprobanteBookId), If(TipoPendiente = Facturak.EntityObjects.CLS_FacturasCancelacion_Info.eTipoCancelacion.Facturak_CRONCancelaciones_ToClientes_Reception, MOD_Funciones.eCFDModules.Facturak, MOD_Funciones.eCFDModules.Facturak_Cancelaciones), True)
+                eDocNET.MOD_Funciones.VerFormato(projectIdDic, UUID, CInt(ComprobanteBookId), If(TipoPendiente = Facturak.EntityObjects.CLS_FacturasCancelacion_Info.eTipoCancelacion.Facturak_CRONCancelaciones_ToClientes_Reception, eDocNET.MOD_Funciones.eCFDModules.Facturak, eDocNET.MOD_Funciones.eCFDModules.Facturak_Cancelaciones), True)
 
             Catch ex As Exception
                 If SplashScreenManager.IsSplashFormVisible Then

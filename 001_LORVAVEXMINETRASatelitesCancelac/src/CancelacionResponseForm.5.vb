@@ -6,8 +6,8 @@ Imports LORVAVEX.MINETRA.CoreFoundation.eBOOK.EntityObjects.Facturak
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.DefaultBooks
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.DefaultBooks
 Imports LORVAVEX.MINETRA.Satelites.CancelaNET.EntityObjects
-Imports LORVAVEX.EVRERA.BackgroundTask
-Imports LORVAVEX.EVRERA.DataAccess
+Imports LORVAVEX.PROCNASA.BackgroundTask
+Imports LORVAVEX.PROCNASA.DataAccess
 
 Partial Public Class CancelacionResponseForm
     Inherits LORVAVEX.MINETRA.WinForms.eBookGeneralRibbonForm
@@ -383,7 +383,7 @@ Partial Public Class CancelacionResponseForm
         Return Result
     End Function
 
-    Public Function ObtenerEstatusDeCancelacion(ComprobanteInfo As CLS_ComprobanteInfo, CancelacionInfo As CLS_FacturasCancelacion_Info, ByRef AcuseXML As String) As CancelaNET.CLS_ComprobanteInfo.eEstatusCancelacion
+    Public Function ObtenerEstatusDeCancelacion(ComprobanteInfo As CLS_ComprobanteInfo, CancelacionInfo As CLS_FacturasCancelacion_Info, ByRef AcuseXML As String) As Facturak.CLS_ComprobanteInfo.eEstatusCancelacion
         Dim SqlCommandWith As CLS_SqlCommandWithTransaction = Nothing
         Try
 
@@ -392,7 +392,7 @@ Partial Public Class CancelacionResponseForm
 
             Dim SerieInfo As CLS_SerieInfo
 
-            SqlCommandWith = New CLS_SqlCommandWithTransaction(EVRERA.[GLOBAL].CONFIG.SystemConnectionString)
+            SqlCommandWith = New CLS_SqlCommandWithTransaction(PROCNASA.[GLOBAL].CONFIG.SystemConnectionString)
             SerieInfo = m_SerieBAL.GetSeriesBySerieWithTransact("CANC", SqlCommandWith)
             If SerieInfo Is Nothing Then Throw New Exception("No se encontró la Serie para cancelaciones: CANC")
             ' Both the CANC and CONS series rows are locked on every call, in that order, before
@@ -404,7 +404,7 @@ Partial Public Class CancelacionResponseForm
             LockBookByUpdate(Facturak.DataLayer.CLS_SerieDAO.BookName, SerieInfo.Id, SqlCommandWith)
 
             Dim m_FoliosControlBAL As New Facturak.BusinessLayer.CLS_FoliosControlBAL With {
-                .ConnectionString = EVRERA.[GLOBAL].CONFIG.SystemConnectionString
+                .ConnectionString = PROCNASA.[GLOBAL].CONFIG.SystemConnectionString
             }
             Dim FolioControlInfo As CLS_FoliosControlInfo
             If gGeneralConfig.CFDVersion = 4 Then
@@ -468,7 +468,7 @@ Partial Public Class CancelacionResponseForm
             Dim Details As New CLS_FacturasCancelacion_Info.DetailsInfo
             With Details
                 .FechaConsulta_ = Now
-                .Usuario_ = EVRERA.[GLOBAL].gUsuario.Login
+                .Usuario_ = PROCNASA.[GLOBAL].gUsuario.Login
                 .UUID_ = CancelacionInfo.UUID
                 .FolioSerie_ = SerieInfo.Serie
                 .FolioNumber_ = FolioNumber

@@ -398,7 +398,7 @@ Public Class xCNR100012
                 ' the project that owns that invoice before its files are looked up.
                 Dim RFC = CStr(Me.ComprobantesGridView.GetRowCellValue(index, If(Me.TipoComprobante = 0, "RFCEmisor", "RFCReceptor")))
                 ChangeConfig99ConnectionByRFC(RFC)
-                Dim facturakGeneralConfigBAL = New CLS_GeneralConfigBAL
+                Dim facturakGeneralConfigBAL = New Facturak.BusinessLayer.CLS_GeneralConfigBAL
                 Dim generalConfig = facturakGeneralConfigBAL.LoadGeneralConfiguracion
                 Dim CFDIModules = New Dictionary(Of MOD_Funciones.eCFDModules, Integer)
                 ' Only the Guardata module receives a project id. It comes from the general
@@ -490,7 +490,7 @@ Public Class xCNR100012
                 ' it as a string.
                 Dim BookId = CInt(Me.ComprobantesGridView.GetRowCellValue(index, "ComprobanteBookId"))
                 ChangeConfig99ConnectionByRFC(RFC)
-                Dim facturakGeneralConfigBAL = New CLS_GeneralConfigBAL
+                Dim facturakGeneralConfigBAL = New Facturak.BusinessLayer.CLS_GeneralConfigBAL
                 Dim generalConfig = facturakGeneralConfigBAL.LoadGeneralConfiguracion
                 Dim CFDIModules = New Dictionary(Of MOD_Funciones.eCFDModules, Integer)
                 CFDIModules.Add(MOD_Funciones.eCFDModules.Guardata, generalConfig.IdGuardataProject)

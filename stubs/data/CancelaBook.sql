@@ -11,3 +11,22 @@ INSERT INTO dbCONF_BLOQ (DES_BLOQ, TABLA_ENC, TABLA_DET) VALUES ('gComprobanteEn
 CREATE TABLE eFactCancelacion (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, Tipo INTEGER, RFCEmisor TEXT, RFCReceptor TEXT, EmailEmisor TEXT, EmailReceptor TEXT, UUID TEXT, FolioSerie TEXT, FolioNumber TEXT, TipoComprobante TEXT, FechaEmision DATETIME, Total REAL, EstatusCancelacion INTEGER, FechaCancelacion DATETIME, FechaSolicitud DATETIME, FechaSolicitudCancelacion DATETIME, ComprobanteBookId INTEGER, ComprobanteId INTEGER, OperacionBookId INTEGER, OperacionId INTEGER, EmisorRazonSocial TEXT, ReceptorRazonSocial TEXT, MotivoCancelacion TEXT, Estatus TEXT, UsuarioEstatus TEXT, FolioCancelacionERP TEXT, MotivoCancelacionERP TEXT, MotivoCancelacionSAT TEXT, UUIDSustitucionSAT TEXT, AcuseCancelacionSolicitud TEXT, AcuseCancelacionFinal TEXT, MotivoSAT TEXT, FolioSustitucion TEXT);
 CREATE TABLE eFactCancelacion_DET (idDet INTEGER PRIMARY KEY, NUM_DOC INTEGER, FechaConsulta_ DATETIME, Usuario_ TEXT, FolioNumber_ TEXT, FolioSerie_ TEXT, UUID_ TEXT, PSECFDI_ INTEGER);
 INSERT INTO dbCONF_BLOQ (DES_BLOQ, TABLA_ENC, TABLA_DET) VALUES ('eFactCancelacion', 'eFactCancelacion', 'eFactCancelacion_DET');
+-- part 001: what the invoice and cancellation screens read beyond the other parts (stand-ins of AuditaNET, Guardata, eBook, Estuder and Facturak)
+ALTER TABLE gMaestra ADD COLUMN XML TEXT;
+ALTER TABLE gMaestraSAT ADD COLUMN XMLSAT TEXT;
+ALTER TABLE gComprobanteEnc ADD COLUMN SelloCFD TEXT;
+ALTER TABLE gComprobanteSATENC ADD COLUMN SelloCFDSAT TEXT;
+CREATE TABLE IF NOT EXISTS GuardataGeneralConfig (ImportSource INTEGER);
+CREATE TABLE IF NOT EXISTS AuditaNETGeneralConfig (FormatOutputName TEXT);
+CREATE TABLE IF NOT EXISTS Bitacora (Id INTEGER PRIMARY KEY, Fecha DATETIME, Usuario TEXT, Modulo TEXT, Titulo TEXT, Archivo TEXT, Detalle TEXT, IdDocumento INTEGER, Resultado TEXT, Origen TEXT, Observaciones TEXT);
+CREATE TABLE IF NOT EXISTS dbREPORTS (Id INTEGER PRIMARY KEY, Name TEXT, ProcedureName TEXT, RptFile TEXT);
+INSERT INTO dbREPORTS (Name, RptFile) VALUES ('GetComprobantesSAT', 'GetComprobantesSAT.rpt'), ('GetRecibosSAT', 'GetRecibosSAT.rpt'), ('AuditaNET_GetGenericPayments', 'AuditaNET_GetGenericPayments.rpt'), ('Formato Facturak', 'FormatoFacturak.rpt'), ('Formato ValidaNet', 'FormatoValidaNet.rpt'), ('Formato Guardata', 'FormatoGuardata.rpt'), ('Formato AuditaNet', 'FormatoAuditaNet.rpt'), ('Formato Facturak_Cancelaciones', 'FormatoFacturak.rpt');
+CREATE TABLE IF NOT EXISTS QRCodes (TipoId INTEGER, DocumentoId INTEGER, Version TEXT, Texto TEXT);
+CREATE TABLE IF NOT EXISTS FileAttach (ID INTEGER PRIMARY KEY, NOMBRE TEXT, DATOS BLOB);
+CREATE TABLE IF NOT EXISTS AuditaNETPermisos (LOGIN TEXT, PERMISO INTEGER, PERMITIDO INTEGER);
+INSERT INTO AuditaNETPermisos (LOGIN, PERMISO, PERMITIDO) VALUES ('admin', 0, 1);
+CREATE TABLE IF NOT EXISTS dbAYUDAS (ID INTEGER PRIMARY KEY, DESCRIPCION TEXT, CONSULTA TEXT, CAMPO_CLAVE TEXT);
+INSERT INTO dbAYUDAS (DESCRIPCION, CONSULTA, CAMPO_CLAVE) VALUES ('AYUDA-MotivoCancelacionCFDIv4', 'SELECT Clave, Descripcion FROM MotivoCancelacion WHERE NUM_DOC > 0 ORDER BY Clave', 'Clave');
+CREATE TABLE IF NOT EXISTS EstuderConfig (SmtpLogin TEXT);
+CREATE TABLE IF NOT EXISTS PacCredentials (PSECFDI INTEGER, Username TEXT, Password TEXT);
+CREATE TABLE IF NOT EXISTS Proveedores (Rfc TEXT PRIMARY KEY, Nombre TEXT, Email TEXT);
