@@ -29,7 +29,7 @@ Public Module TestData
         [GLOBAL].CONFIG.CONN_STRING_SIST = [GLOBAL].CONFIG.EstuderConnectionString
         [GLOBAL].CONFIG.CONN_STRING_PASS = [GLOBAL].CONFIG.PassConnectionString
         [GLOBAL].CONFIG.CONN_STRING_BOOK = [GLOBAL].CONFIG.SystemConnectionString
-        [GLOBAL].gUsuario = Classes.CLS_USUARIO.GetUsuaurioByLogin_("admin")
+        [GLOBAL].gUsuario = LORVAVEX.PROCNASA.Classes.CLS_USUARIO.GetUsuaurioByLogin_("admin")
         Return folder
     End Function
 

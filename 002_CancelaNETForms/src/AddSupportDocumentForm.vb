@@ -111,7 +111,7 @@ Public Class AddSupportDocumentForm
         bEnableEvents = False
         Cursor = Cursors.WaitCursor
         Try
-            DocumentButtonEdit.EditValue = CLS_FileAccess.PerformOpenFileDialog("Seleccione un archivo para usarlo como soporte documental", "Todos los archivos (*.*)|*.*", "*.*")
+            DocumentButtonEdit.EditValue = LORVAVEX.PROCNASA.BusinessLayer.CLS_FileAccess.PerformOpenFileDialog("Seleccione un archivo para usarlo como soporte documental", "Todos los archivos (*.*)|*.*", "*.*")
         Catch ex As Exception
             MessageBox.Show("DocumentButtonEdit_Click: " & ex.Message, "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Finally

@@ -1,4 +1,4 @@
-Imports LORVAVEX.EVRERA.BackgroundTask
+Imports LORVAVEX.PROCNASA.BackgroundTask
 Imports LORVAVEX.MINETRA.Satelites.CancelaNET.BusinessLayer
 Imports DevExpress.XtraSplashScreen
 Imports LORVAVEX.MINETRA.WinForms

@@ -10,8 +10,8 @@ Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.DefaultBooks
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.Facturak
 Imports LORVAVEX.MINETRA.Satelites.CancelaNET
 Imports LORVAVEX.MINETRA.Satelites.CancelaNET.EntityObjects
-Imports LORVAVEX.EVRERA.[GLOBAL]
-Imports LORVAVEX.EVRERA.Funciones
+Imports LORVAVEX.PROCNASA.[GLOBAL]
+Imports LORVAVEX.PROCNASA.Funciones
 
 ''' <summary>
 ''' Yearly report of cancelled invoices for one or several companies. Several handlers repoint the
@@ -151,9 +151,9 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                         .LicenseObjectId = info.LicenseObjectId
 
                         .ProjectCode = info.Id
-                        .SystemConnectionString = LORVAVEX.EVRERA.DataAccess.SqlHelper.BuildSQLConnectionString(info.EbookServer, info.EbookUser, info.EbookPassword, info.EbookDatabase)
-                        .EstuderConnectionString = LORVAVEX.EVRERA.DataAccess.SqlHelper.BuildSQLConnectionString(info.EstuderServer, info.EstuderUser, info.EstuderPassword, info.EstuderDatabase)
-                        .PassConnectionString = LORVAVEX.EVRERA.DataAccess.SqlHelper.BuildSQLConnectionString(info.PasswordServer, info.PasswordUser, info.PasswordPassword, info.PasswordDatabase)
+                        .SystemConnectionString = LORVAVEX.PROCNASA.DataAccess.SqlHelper.BuildSQLConnectionString(info.EbookServer, info.EbookUser, info.EbookPassword, info.EbookDatabase)
+                        .EstuderConnectionString = LORVAVEX.PROCNASA.DataAccess.SqlHelper.BuildSQLConnectionString(info.EstuderServer, info.EstuderUser, info.EstuderPassword, info.EstuderDatabase)
+                        .PassConnectionString = LORVAVEX.PROCNASA.DataAccess.SqlHelper.BuildSQLConnectionString(info.PasswordServer, info.PasswordUser, info.PasswordPassword, info.PasswordDatabase)
 
                         ' These aliases copy the strings built just above, so they must stay after
                         ' them. Note the pairing: SIST takes the Estuder string and BOOK takes the
@@ -677,7 +677,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
 
                     Else
                         'Realizar descarga
-                        Dim DescargasCanceladas As New Classes.CLS_SATCancelados
+                        Dim DescargasCanceladas As New Satelites.CancelaNET.Classes.CLS_SATCancelados
                         ' The download is driven by the UUID list alone; both dates are left at
                         ' Date.MinValue.
                         DescargasCanceladas.InitialDate = Date.MinValue
@@ -685,7 +685,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                         DescargasCanceladas.UUIDS = New List(Of String) From {UUID}
                         ' Clients download from the issued set and suppliers from the received
                         ' set.
-                        DescargasCanceladas.CurrentProcess = IIf(_TipoComprobante = 0, Classes.CLS_SATCancelados.Process.SATEmitidos, Classes.CLS_SATCancelados.Process.SATRecibidos)
+                        DescargasCanceladas.CurrentProcess = IIf(_TipoComprobante = 0, Satelites.CancelaNET.Classes.CLS_SATCancelados.Process.SATEmitidos, Satelites.CancelaNET.Classes.CLS_SATCancelados.Process.SATRecibidos)
                         DescargasCanceladas.DownloadPath = String.Empty
                         DescargasCanceladas.IsKeepFiles = False
                         ' With WaitForFinish False the handler exits right after Start, and
@@ -747,7 +747,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                         If Not (CancelacionInfo Is Nothing) Then
                             If Not String.IsNullOrWhiteSpace(CancelacionInfo.AcuseCancelacionFinal) Then
                                 Dim FilePath As String = FacturasCancelacionBal.GetFile(CancelacionInfo.Id, "AcuseCancelacionFinal")
-                                LORVAVEX.EVRERA.BusinessLayer.CLS_FileAccess.MoveToDirectory(FilePath, dialog.SelectedPath)
+                                LORVAVEX.PROCNASA.BusinessLayer.CLS_FileAccess.MoveToDirectory(FilePath, dialog.SelectedPath)
                                 Continue For
                             End If
                         End If
@@ -757,11 +757,11 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
 
                     If Not (UUIDS Is Nothing) AndAlso UUIDS.Count > 0 Then
 
-                        Dim DescargasCanceladas As New Classes.CLS_SATCancelados
+                        Dim DescargasCanceladas As New Satelites.CancelaNET.Classes.CLS_SATCancelados
                         DescargasCanceladas.InitialDate = Date.MinValue
                         DescargasCanceladas.EndDate = Date.MinValue
                         DescargasCanceladas.UUIDS = UUIDS
-                        DescargasCanceladas.CurrentProcess = IIf(_TipoComprobante = 0, Classes.CLS_SATCancelados.Process.SATEmitidos, Classes.CLS_SATCancelados.Process.SATRecibidos)
+                        DescargasCanceladas.CurrentProcess = IIf(_TipoComprobante = 0, Satelites.CancelaNET.Classes.CLS_SATCancelados.Process.SATEmitidos, Satelites.CancelaNET.Classes.CLS_SATCancelados.Process.SATRecibidos)
                         DescargasCanceladas.DownloadPath = dialog.SelectedPath
                         DescargasCanceladas.IsKeepFiles = True
                         ' Unlike the single-receipt view, this download keeps its files in the
@@ -821,7 +821,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
         Return False
     End Function
 
-    Private Sub OnProgressChanged(sender As Object, e As Classes.CLS_WebBrowser.ProgressEventArgs)
+    Private Sub OnProgressChanged(sender As Object, e As Satelites.CancelaNET.Classes.CLS_WebBrowser.ProgressEventArgs)
         Me.SetMessageToSplash(e.Caption, e.Description)
     End Sub
 
@@ -829,7 +829,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
         CloseSplash()
         ' The exception is raised inside the downloader's error event and goes back to whatever
         ' raised it. The wait form is closed first so it does not remain on screen.
-        Throw New Exception(CType(sender, Classes.CLS_SATCancelados).ErrorMessage)
+        Throw New Exception(CType(sender, Satelites.CancelaNET.Classes.CLS_SATCancelados).ErrorMessage)
     End Sub
 
     Private Sub OnFinished(sender As Object, e As EventArgs)

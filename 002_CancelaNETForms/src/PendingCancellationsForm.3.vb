@@ -12,8 +12,8 @@ Imports LORVAVEX.MINETRA.Satelites.Facturak
 Imports LORVAVEX.MINETRA.Satelites.Facturak.Business
 Imports LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
 Imports LORVAVEX.MINETRA.Satelites.Facturak.EntityObjects
-Imports LORVAVEX.EVRERA.BackgroundTask
-Imports LORVAVEX.EVRERA.GLOBAL
+Imports LORVAVEX.PROCNASA.BackgroundTask
+Imports LORVAVEX.PROCNASA.GLOBAL
 Imports System.Threading
 
 Partial Public Class PendingCancellationsForm
@@ -366,7 +366,7 @@ Partial Public Class PendingCancellationsForm
             CheckForIllegalCrossThreadCalls = False
             Me.SatBrowserHide = New WebBrowser
             Me.SatBrowserHide.ScriptErrorsSuppressed = True
-            AuditaNET.Classes.CLS_SATProcess.CurrentStep = AuditaNET.Classes.CLS_SATProcess.SATStep.INICIO
+            AuditaNET.Classes.CLS_SATProcess.CurrentStep = AuditaNET.Classes.CLS_SATProcess.SATStep._1
             AuditaNET.Classes.CLS_SATProcess.CurrentLink = "https://portalcfdi.facturaelectronica.sat.gob.mx/"
             Me.SatBrowserHide.Navigate("https://portalcfdi.facturaelectronica.sat.gob.mx/")
             ' The wait form is closed only if it is showing.

@@ -71,7 +71,7 @@ Partial Public Class PendingCancellationsForm
             Dim strRFC As String = CStr(Me.FacturasGridView.GetRowCellValue(IndexSelected, If(Me.TipoPendiente = 0, "RFCEmisor".ToUpper, "RFCReceptor".ToUpper)))
             Me.ChangeConfig99ConnectionByRFC(strRFC)
 
-            Dim FacturakConfigBAL As New CLS_GeneralConfigBAL
+            Dim FacturakConfigBAL As New LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.CLS_GeneralConfigBAL
             Dim FacturakConfigurationInfo As CLS_GeneralConfigInfo = FacturakConfigBAL.LoadGeneralConfiguracion
 
             Dim ComprobanteBAL As New CLS_ComprobanteBAL
@@ -111,7 +111,7 @@ Partial Public Class PendingCancellationsForm
 
             Dim QuestionMssg As String = $"¿RECHAZAR la cancelación del comprobante [Serie: {FacturasCancelacionInfo.FolioSerie}] [Folio: {FacturasCancelacionInfo.FolioNumber}] [Proveedor: {FacturasCancelacionInfo.RFCEmisor}]?"
 
-            Dim RechazarCancelacionFrom As New RejectionDialog With {.Email = Email, .QuestionMssg = QuestionMssg}
+            Dim RechazarCancelacionFrom As New LORVAVEX.MINETRA.Satelites.Cancelaciones.WinForms.Forms.CancelacionRespuestaForm With {.Email = Email, .QuestionMssg = QuestionMssg}
             If RechazarCancelacionFrom.ShowDialog = System.Windows.Forms.DialogResult.Yes Then
 
                 splash.ShowWaitForm()
@@ -219,7 +219,7 @@ Partial Public Class PendingCancellationsForm
     ''' Keeps a single selection: when a row is added, every other selected row is unselected.
     ''' Rejection requires exactly one row.
     ''' </summary>
-    Private Sub FacturasGridView_SelectionChanged(sender As Object, e As DevExpress.Data.SelectionChangedEventArgs)
+    Private Sub FacturasGridView_SelectionChanged(sender As Object, e As DevExpress.Data.SelectionChangedEventArgs) Handles FacturasGridView.SelectionChanged
         ' https://www.devexpress.com/Support/Center/Question/Details/Q503442
         Try
 
@@ -313,7 +313,7 @@ Partial Public Class PendingCancellationsForm
 
     End Sub
 
-    Private Sub PendingCancellationsForm_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub PendingCancellationsForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 
         Try
             Dim xtraGridControl As New CLS_xtraGridControl
@@ -331,7 +331,7 @@ Partial Public Class PendingCancellationsForm
     ''' the list is cleared either way so a later Shown event does not resend them. The refresh only
     ''' runs when something was queued.
     ''' </summary>
-    Private Sub PendingCancellationsForm_Shown(sender As Object, e As EventArgs)
+    Private Sub PendingCancellationsForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If ProjectandUUIDs.Count > 0 Then
             If CancelacionConfigInfo.GeneralConfig.DataSource.ToUpper = "AUDITANET" Then
 
@@ -355,7 +355,7 @@ Partial Public Class PendingCancellationsForm
     ''' page, step 2 reads the pending requests and logs out, and the page loaded by that logout is
     ''' handled as step 10, which saves the table.
     ''' </summary>
-    Private Sub SATWebBrowser_DocumentCompleted2(sender As Object, e As WebBrowserDocumentCompletedEventArgs)
+    Private Sub SATWebBrowser_DocumentCompleted2(sender As Object, e As WebBrowserDocumentCompletedEventArgs) Handles SatBrowserHide.DocumentCompleted
 
         Try
             If SatBrowserHide.Document Is Nothing Then

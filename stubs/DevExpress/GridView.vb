@@ -542,7 +542,7 @@ Namespace DevExpress.XtraGrid.Views.Grid
 
         Private Function GroupOf(rowHandle As Integer) As RowEntry
             EnsureData()
-            Dim k = -rowHandle - 1
+            Dim k = -CLng(rowHandle) - 1
             If rowHandle < 0 AndAlso rowHandle <> GridControl.NewItemRowHandle AndAlso k < groupRows.Count Then Return groupRows(k)
             Return Nothing
         End Function

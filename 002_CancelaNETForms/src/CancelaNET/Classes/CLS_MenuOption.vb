@@ -136,7 +136,7 @@ Public Class CLS_MenuOption
                 Dim tipoPendiente As CLS_FacturasCancelacion_Info.eTipoCancelacion = CInt(Me.ParameterList.Item(0))
                 If tipoPendiente = CLS_FacturasCancelacion_Info.eTipoCancelacion.Facturak OrElse
                         tipoPendiente = CLS_FacturasCancelacion_Info.eTipoCancelacion.ValidaNet Then
-                    Dim pendientes As New Forms.xCNP110011
+                    Dim pendientes As New LORVAVEX.MINETRA.Satelites.Cancelaciones.WinForms.Forms.CancelacionResponseForm
                     pendientes.TipoPendiente = tipoPendiente
                     MOD_Funciones.ExecuteUniqueForm(pendientes)
                 End If
@@ -292,7 +292,7 @@ Public Class CLS_MenuOption
                 ' With no parameter, the monitor stays interactive.
                 runAndClose = If(Me.ParameterList.Item(0) > 0, MOD_Funciones.ChangeConfig99Connection(Me.ParameterList.Item(0)), True)
             End If
-            MOD_Funciones.ExecuteUniqueForm(New Forms.xCNP100010 With {.RunAndClose = runAndClose})
+            MOD_Funciones.ExecuteUniqueForm(New LORVAVEX.MINETRA.Satelites.Cancelaciones.WinForms.Forms.CancelacionResponseForm With {.IsAutomatic = runAndClose})
         Catch ex As Exception
             MessageBox.Show(String.Format("PerformOptionMonitorCancelacions: {0}", ex.Message), "Información", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
@@ -327,7 +327,7 @@ Public Class CLS_MenuOption
                 End If
                 If tipoPendiente = CLS_FacturasCancelacion_Info.eTipoCancelacion.Facturak OrElse
                         tipoPendiente = CLS_FacturasCancelacion_Info.eTipoCancelacion.ValidaNet Then
-                    Dim pendientes As New Forms.xCNP110210 With {.TipoPendiente = tipoPendiente, .IsAutomatic = isAutomatic}
+                    Dim pendientes As New LORVAVEX.MINETRA.Satelites.Cancelaciones.WinForms.Forms.CancelacionResponseForm With {.TipoPendiente = tipoPendiente, .IsAutomatic = isAutomatic}
                     MOD_Funciones.ExecuteUniqueForm(pendientes)
                 End If
             Else
@@ -340,7 +340,7 @@ Public Class CLS_MenuOption
 
     Private Sub PerformOptionConfiguracionCancelaciones()
         Try
-            Dim configFrm As New Forms.xCNC100010
+            Dim configFrm As New LORVAVEX.MINETRA.Satelites.Cancelaciones.WinForms.Forms.CancelacionCfdiForm
             configFrm.ShowDialog()
         Catch ex As Exception
             MessageBox.Show(String.Format("PerformOptionConfiguracionCancelaciones: {0}", ex.Message), "Información", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -569,7 +569,7 @@ Public Class CLS_MenuOption
                 Dim tipoPendiente As CLS_FacturasCancelacion_Info.eTipoCancelacion = CInt(Me.ParameterList.Item(0))
                 If tipoPendiente = CLS_FacturasCancelacion_Info.eTipoCancelacion.Facturak OrElse
                         tipoPendiente = CLS_FacturasCancelacion_Info.eTipoCancelacion.ValidaNet Then
-                    Dim pendientes As New Forms.xCNP110110 With {.TipoPendiente = tipoPendiente}
+                    Dim pendientes As New LORVAVEX.MINETRA.Satelites.Cancelaciones.WinForms.Forms.CancelacionResponseForm With {.TipoPendiente = tipoPendiente}
                     MOD_Funciones.ExecuteUniqueForm(pendientes)
                 End If
             Else
@@ -628,7 +628,7 @@ Public Class CLS_MenuOption
 
     Private Sub PerformTest()
         Try
-            Dim configFrm As New Forms.xCNP140010
+            Dim configFrm As New Forms.CancelledInvoiceAcksForm
             configFrm.ShowDialog()
         Catch ex As Exception
             MessageBox.Show(String.Format("PerformOptionConfiguracionCancelaciones: {0}", ex.Message), "Información", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -684,7 +684,6 @@ Public Class CLS_MenuOption
                     .EmailEmisor = InputBox(String.Empty, "Notificación de prueba"),
                     .UUID = "XXXXXXXX-XXXX-XXXX-XXXX-XXXXXXXXXXXX",
                     .RFCEmisor = "",
-                    .RFCReceptor = "XXXXXXXXXXXXX",
                     .RFCReceptor = "XXXXXXXXXXXXX",
                     .FechaEmision = Now,
                     .Total = Nothing,
