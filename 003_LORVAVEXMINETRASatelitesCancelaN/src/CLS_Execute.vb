@@ -69,7 +69,7 @@ Public Class CLS_Execute
                 parameters.Remove(tmpPath)
             End If
 
-            If [GLOBAL].CONFIG IsNot Nothing OrElse String.IsNullOrEmpty([GLOBAL].CONFIG.SystemConnectionString) Then
+            If [GLOBAL].CONFIG Is Nothing OrElse String.IsNullOrEmpty([GLOBAL].CONFIG.SystemConnectionString) Then
                 [GLOBAL].CONFIG = New LORVAVEX.PROCNASA.BusinessLayer.CLS_Config99("Lorvavex", Environment.CurrentDirectory)
                 [GLOBAL].CONFIG.Read()
                 [GLOBAL].CONFIG.CONN_STRING_SIST = [GLOBAL].CONFIG.EstuderConnectionString

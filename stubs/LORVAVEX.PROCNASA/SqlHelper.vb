@@ -10,6 +10,8 @@ Imports Mono.Data.Sqlite
 
 Namespace LORVAVEX.PROCNASA.DataAccess
     Public Class SqlHelper
+        ''' <summary>The connections of a structure check in progress, shared by the code it runs.</summary>
+        Public Shared Property CHKConnections As Clases.CLS_CHKConnections
 
         Public Shared Function DataFolder() As String
             Dim folder = Environment.GetEnvironmentVariable("CANCELANET_DATA")
@@ -29,7 +31,8 @@ Namespace LORVAVEX.PROCNASA.DataAccess
             Dim schema = Path.Combine(DataFolder(), name & ".sql")
             Dim create = Not System.IO.File.Exists(file)
             If create AndAlso Not System.IO.File.Exists(schema) Then Throw New Exception(String.Format("No existe la base de datos {0}.", name))
-            Dim conn As New SqliteConnection("Data Source=" & file)
+            ' Write-ahead log: a reader's open transaction doesn't block another connection's writes.
+            Dim conn As New SqliteConnection("Data Source=" & file & ";Journal Mode=Wal")
             conn.Open()
             If create Then
                 Using cmd = conn.CreateCommand()

@@ -89,11 +89,11 @@ Public Class CLS_Cancelacion_CHK
                 'Crear Stored Procedure de Cancelaciones Pendientes y el reporte
                 If CONFIG.LicenseSerial = "CLTE-DEMO-XXX0-0000" Then
                     Dim brcancelacion As New CLS_FacturasCancelacion_BAL()
-                    brcancelacion.CreateStoredProcedureCancelacionesPendientes()
+                    Call New CLS_Cancelacion_DAL().CreateStoredProcedureCancelacionesPendientes()
                     CLS_FacturasCancelacion_BAL.GetOrCreateReportCancelacionesPendientes()
                 Else
                     Dim blc As New CLS_FacturasCancelacion_BAL
-                    blc.CreateStoredProcedureCancelacionesPendientes()
+                    Call New CLS_Cancelacion_DAL().CreateStoredProcedureCancelacionesPendientes()
                     CLS_FacturasCancelacion_BAL.GetOrCreateReportCancelacionesPendientes()
                 End If
 

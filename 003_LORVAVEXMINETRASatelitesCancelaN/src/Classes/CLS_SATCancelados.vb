@@ -104,6 +104,15 @@ Public Class CLS_SATCancelados
         CanceledInvoicesIssued
         CanceledInvoicesReceived
         GetUUIDIssued
+        Emitidos = CanceledInvoicesIssued
+        SATEmitidos = CanceledInvoicesIssued
+        GetEmitidasAcuse = CanceledInvoicesIssued
+        GetEmitidaAcuseUUID = CanceledInvoicesIssued
+        DescargarAcuseDeCancelacionPendiente = CanceledInvoicesIssued
+        Recibidos = CanceledInvoicesReceived
+        SATRecibidos = CanceledInvoicesReceived
+        GetRecibidasAcuse = CanceledInvoicesReceived
+        DescargarAcuseDeCancelacionFinalizados = CanceledInvoicesReceived
     End Enum
     Private CurrentStep As Steps
     ''' <summary>
@@ -854,8 +863,8 @@ Public Class CLS_SATCancelados
         Try
             If Not String.IsNullOrWhiteSpace(Description) Then
                 For j = 0 To CancellationMotives.Rows.Count - 1
-                    If CancellationMotives(j)("Descripcion").ToString().ToUpper().Trim() = Description.ToUpper().Trim() Then
-                        KeyMotive = CancellationMotives(j)("Clave")
+                    If CancellationMotives.Rows(j)("Descripcion").ToString().ToUpper().Trim() = Description.ToUpper().Trim() Then
+                        KeyMotive = CancellationMotives.Rows(j)("Clave")
                         Exit For
                     End If
                 Next

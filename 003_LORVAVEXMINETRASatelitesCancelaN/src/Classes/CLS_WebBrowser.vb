@@ -55,8 +55,8 @@ Namespace Classes
 
         Protected Overridable Sub ProcessError(ByVal [Error] As String)
             Me.ErrorMessage = [Error]
-            ' The error text is passed as sender, not Me.
-            RaiseEvent OnError([Error], New EventArgs)
+            ' The sender is this session, whose ErrorMessage holds the text.
+            RaiseEvent OnError(Me, New EventArgs)
 
             Call ProcessFinished()
         End Sub

@@ -1,0 +1,49 @@
+' Stand-in for the maker's PROCNASA transaction holder, over the stand-in database: one open
+' connection with a transaction that the caller commits or rolls back (deferred: with the database's
+' write-ahead log, other connections may still write meanwhile).
+Imports Mono.Data.Sqlite
+
+Namespace LORVAVEX.PROCNASA.DataAccess
+    Public Class CLS_SqlCommandWithTransaction
+        Implements IDisposable
+
+        Public ReadOnly Property Connection As SqliteConnection
+        Public ReadOnly Property Transaction As SqliteTransaction
+
+        Public Sub New(connectionString As String)
+            _Connection = SqlHelper.OpenConnection(connectionString)
+            _Transaction = _Connection.BeginTransaction(True)
+        End Sub
+
+        ''' <summary>Runs a query inside the transaction.</summary>
+        Public Function ExecuteDatatable(sql As String, Optional parameters As IDictionary(Of String, Object) = Nothing) As DataTable
+            Using cmd = Connection.CreateCommand()
+                cmd.Transaction = Transaction
+                cmd.CommandText = sql
+                If parameters IsNot Nothing Then
+                    For Each p In parameters
+                        cmd.Parameters.AddWithValue(p.Key, If(p.Value, DBNull.Value))
+                    Next
+                End If
+                Dim table As New DataTable()
+                Using reader = cmd.ExecuteReader()
+                    table.Load(reader)
+                End Using
+                Return table
+            End Using
+        End Function
+
+        Public Sub CommitTransaction()
+            Transaction.Commit()
+        End Sub
+
+        Public Sub RollBackTransaction()
+            Transaction.Rollback()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Transaction.Dispose()
+            Connection.Dispose()
+        End Sub
+    End Class
+End Namespace
