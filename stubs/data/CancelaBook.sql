@@ -30,6 +30,21 @@ INSERT INTO dbAYUDAS (DESCRIPCION, CONSULTA, CAMPO_CLAVE) VALUES ('AYUDA-MotivoC
 CREATE TABLE IF NOT EXISTS EstuderConfig (SmtpLogin TEXT);
 CREATE TABLE IF NOT EXISTS PacCredentials (PSECFDI INTEGER, Username TEXT, Password TEXT);
 CREATE TABLE IF NOT EXISTS Proveedores (Rfc TEXT PRIMARY KEY, Nombre TEXT, Email TEXT);
+-- part 003: the SAT and PAC stand-in (each CFDI's status), file fields of eBook books, mail templates, and the books of the cancellation module and of Facturak's configuration
+CREATE TABLE IF NOT EXISTS SATCfdiStatus (UUID TEXT PRIMARY KEY, RFCEmisor TEXT, RFCReceptor TEXT, Total REAL, Estado TEXT, EsCancelable TEXT, EstatusCancelacion TEXT);
+CREATE TABLE IF NOT EXISTS dbFILEATTACH (CVE_BLOQ INTEGER, SECCION TEXT, NUM_DOC INTEGER, CAMPO TEXT, NOMBRE TEXT, DATOS BLOB);
+CREATE TABLE IF NOT EXISTS dbMAILTEMPLATES (Name TEXT PRIMARY KEY, Subject TEXT, Body TEXT);
+CREATE TABLE IF NOT EXISTS dbREPORTS (Id INTEGER PRIMARY KEY, Name TEXT, ProcedureName TEXT, RptFile TEXT);
+CREATE TABLE ComprobantesACancelar (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, FechaEmision DATETIME, FechaTimbrado DATETIME, Serie TEXT, Folio TEXT, RFCEmisor TEXT, RFCReceptor TEXT, UUID TEXT, Total REAL, Cancelado BIT, Estatus TEXT, EsCancelable TEXT, EstatusCancelacion TEXT, Acuse TEXT, Observaciones TEXT, MotivoSAT TEXT, FolioSustitucion TEXT);
+CREATE TABLE SupportDocument (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, UUID TEXT, Document TEXT, Description TEXT);
+CREATE TABLE Aud_FielTemporal (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, RFC TEXT, ClavePrivada TEXT, RutaCertificado TEXT, RutaKey TEXT);
+CREATE TABLE GeneralConfig (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, CFDIEnProduccion BIT, CFDVersion INTEGER, PSECFDI INTEGER);
+CREATE TABLE ConfiguracionPac (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, UsuarioPAC TEXT, PasswordPAC TEXT);
+CREATE TABLE Certificados (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, PfxFile TEXT, PfxPassword TEXT, FechaInicial DATETIME, FechaFinal DATETIME);
+CREATE TABLE Series (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, Serie TEXT, Folio INTEGER, Descripcion TEXT);
+CREATE TABLE FoliosControl (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, FoliosComprados INTEGER, FolioConsumidos INTEGER);
+CREATE TABLE Compania (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, Rfc TEXT, RazonSocial TEXT);
+INSERT INTO dbCONF_BLOQ (DES_BLOQ, TABLA_ENC) VALUES ('ComprobantesACancelar', 'ComprobantesACancelar'), ('SupportDocument', 'SupportDocument'), ('Aud_FielTemporal', 'Aud_FielTemporal'), ('GeneralConfig', 'GeneralConfig'), ('ConfiguracionPac', 'ConfiguracionPac'), ('Certificados', 'Certificados'), ('Series', 'Series'), ('FoliosControl', 'FoliosControl'), ('Compania', 'Compania');
 -- part 002: the books of the user classifications (option B) and of the custom web services (WSCP), as CHK creates them, and the company's data under the book name option E opens (eFact_CompanyInfo, over table Compania)
 CREATE TABLE IF NOT EXISTS ClasificacionUsuario (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO NVARCHAR(50), FHA_ALTA DATETIME, Clave TEXT, Clasificacion TEXT);
 CREATE TABLE IF NOT EXISTS ClasificacionUsuario_DET (idDet INTEGER PRIMARY KEY, NUM_DOC INTEGER, Usuario_ TEXT);
