@@ -332,10 +332,10 @@ Partial Public Class CancelacionCfdiForm
             ' The wait form is closed before the external program starts, so it is not left
             ' open while that program loads.
             If waitScreen.IsSplashFormVisible Then waitScreen.CloseWaitForm()
-            ' A bare file name is resolved through the working directory and PATH. The
+            ' CancelaNET.exe is started from this program's folder (PCANB: pending cancellations). The
             ' arguments are space-separated. A failure to start is caught and shown with the
             ' handler's name.
-            System.Diagnostics.Process.Start("Cancelaciones.exe", String.Format("{0} {1} CNAB {2}", Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.Login, Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.Password, 0))
+            System.Diagnostics.Process.Start(System.IO.Path.Combine(Application.StartupPath, "CancelaNET.exe"), String.Format("{0} {1} PCANB {2}", Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.Login, Global.LORVAVEX.PROCNASA.GLOBAL.gUsuario.Password, 0))
         Catch ex As Exception
             Dim s As String = String.Format("CancelacionesPendientesbarButtonItem_ItemClick: {0}", ex.Message)
             MessageBox.Show(s, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
