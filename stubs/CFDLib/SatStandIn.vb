@@ -1,10 +1,10 @@
-Imports LORVAVEX.PROCNASA
 ' Stand-in for the SAT (the tax authority's CFDI status service and its cancellation records) that
 ' both CFDLib's PAC client and Facturak's status query reach. Each CFDI's status is a row of
 ' SATCfdiStatus in the book database (CONFIG.SystemConnectionString): Estado (Vigente, Cancelado),
 ' EsCancelable (Cancelable sin aceptación, Cancelable con aceptación, No cancelable) and
 ' EstatusCancelacion (blank, En proceso, Cancelado sin aceptación, Cancelado con aceptación,
 ' Solicitud rechazada). A UUID it doesn't hold is "No Encontrado".
+Imports LORVAVEX.PROCNASA
 Imports LORVAVEX.PROCNASA.DataAccess
 
 Namespace CFDLib.SAT
