@@ -64,11 +64,12 @@ Namespace LORVAVEX.MINETRA.WinForms.eBook
                     parameters("@doc") = OnlyDocument.Value
                 End If
                 table = SqlHelper.ExecuteDatatable(sql & " ORDER BY NUM_DOC", ConnectionString, parameters)
-                If OnlyDocument.HasValue AndAlso table.Rows.Count = 0 Then table.Rows.Add(table.NewRow())
+                table.Constraints.Clear()
                 For Each c As DataColumn In table.Columns
                     c.ReadOnly = False
                     c.AllowDBNull = True
                 Next
+                If OnlyDocument.HasValue AndAlso table.Rows.Count = 0 Then table.Rows.Add(table.NewRow())
                 table.AcceptChanges()
                 Grid.AllowUserToAddRows = Not OnlyDocument.HasValue
                 Grid.DataSource = table

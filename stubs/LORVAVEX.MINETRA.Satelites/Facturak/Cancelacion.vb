@@ -19,7 +19,8 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
     Public Class CLS_ComprobanteBAL
         Public Shared Function GetCfdiStatus(rfcEmisor As String, rfcReceptor As String, total As Double, uuid As String) As CLS_CfdiStatusInfo
             Dim s = CFDLib.SAT.SatCfdiStatus.Consultar(rfcEmisor, rfcReceptor, total, uuid)
-            Return New CLS_CfdiStatusInfo With {.Estado = s.Estado, .EsCancelable = s.EsCancelable, .EstatusCancelacion = s.EstatusCancelacion, .CodigoEstatus = s.CodigoEstatus}
+            Return New CLS_CfdiStatusInfo With {.Estado = s.Estado, .EsCancelable = s.EsCancelable, .EstatusCancelacion = s.EstatusCancelacion, .CodigoEstatus = s.CodigoEstatus,
+                .RfcEmisor = rfcEmisor, .RfcReceptor = rfcReceptor, .Total = total, .UUID = uuid}
         End Function
     End Class
 
