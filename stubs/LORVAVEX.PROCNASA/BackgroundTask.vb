@@ -10,6 +10,8 @@ Namespace LORVAVEX.PROCNASA.BackgroundTask
         Public Property IntValue As Integer
         Public Property MssgGral As String
         Public Property MssgError As String
+        Public Property MssgDet As String
+        Public Property TableValue As DataTable
     End Class
 
     Public Class CLS_BackgroundResponse

@@ -11,6 +11,12 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
         Public Property Server As String
         Public Property Username As String
         Public Property Password As String
+        Public Property ServerEstuder As String
+        Public Property UsernameEstuder As String
+        Public Property PasswordEstuder As String
+        Public Property ServerPassword As String
+        Public Property UsernamePassword As String
+        Public Property PasswordPassword As String
         Public Property DbSystem As String
         Public Property DbPass As String
         Public Property DbEstuder As String
@@ -50,13 +56,10 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
                     Case "PROJECTCODE" : ProjectCode = value
                 End Select
             Next
-            SystemConnectionString = ConnectionStringFor(DbSystem)
-            PassConnectionString = ConnectionStringFor(DbPass)
-            EstuderConnectionString = ConnectionStringFor(DbEstuder)
+            SystemConnectionString = DataAccess.SqlHelper.BuildSQLConnectionString(Server, Username, Password, DbSystem)
+            PassConnectionString = DataAccess.SqlHelper.BuildSQLConnectionString(Server, Username, Password, DbPass)
+            EstuderConnectionString = DataAccess.SqlHelper.BuildSQLConnectionString(Server, Username, Password, DbEstuder)
         End Sub
 
-        Private Function ConnectionStringFor(database As String) As String
-            Return String.Format("server={0};uid={1};pwd={2};database={3}", Server, Username, Password, database)
-        End Function
     End Class
 End Namespace

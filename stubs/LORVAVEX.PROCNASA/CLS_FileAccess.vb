@@ -19,5 +19,11 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
             If File.Exists(target) Then File.Delete(target)
             File.Move(path, target)
         End Sub
+        ''' <summary>The file the user picks, or an empty string when the dialog is cancelled.</summary>
+        Public Shared Function PerformOpenFileDialog(title As String, filter As String, defaultExt As String) As String
+            Using dialog As New System.Windows.Forms.OpenFileDialog With {.Title = title, .Filter = filter, .DefaultExt = defaultExt.TrimStart("*"c, "."c), .CheckFileExists = True}
+                Return If(dialog.ShowDialog() = System.Windows.Forms.DialogResult.OK, dialog.FileName, String.Empty)
+            End Using
+        End Function
     End Class
 End Namespace

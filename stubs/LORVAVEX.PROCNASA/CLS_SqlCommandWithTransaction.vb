@@ -37,6 +37,15 @@ Namespace LORVAVEX.PROCNASA.DataAccess
             Transaction.Commit()
         End Sub
 
+        ''' <summary>Runs a statement inside the transaction; returns the rows it changed.</summary>
+        Public Function ExecuteNonQuery(sql As String) As Integer
+            Using cmd = Connection.CreateCommand()
+                cmd.Transaction = Transaction
+                cmd.CommandText = sql
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Function
+
         Public Sub RollBackTransaction()
             Transaction.Rollback()
         End Sub

@@ -6,6 +6,7 @@ Namespace LORVAVEX.PROCNASA.Classes
         Public Property Iniciales As String
         Public Property Nombre As String
         Public Property Email As String
+        Public Property Password As String
 
         Public Shared Function ExistUsuario_(login As String, password As String) As Boolean
             Dim found = DataAccess.SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM dbUSUARIOS WHERE LOGIN = @login AND PASSWORD = @password",
@@ -14,11 +15,11 @@ Namespace LORVAVEX.PROCNASA.Classes
         End Function
 
         Public Shared Function GetUsuaurioByLogin_(login As String) As CLS_USUARIO
-            Dim table = DataAccess.SqlHelper.ExecuteDatatable("SELECT LOGIN, INICIALES, NOMBRE, EMAIL FROM dbUSUARIOS WHERE LOGIN = @login",
+            Dim table = DataAccess.SqlHelper.ExecuteDatatable("SELECT LOGIN, PASSWORD, INICIALES, NOMBRE, EMAIL FROM dbUSUARIOS WHERE LOGIN = @login",
                 [GLOBAL].CONFIG.PassConnectionString, New Dictionary(Of String, Object) From {{"@login", login}})
             If table.Rows.Count = 0 Then Return Nothing
             Dim row = table.Rows(0)
-            Return New CLS_USUARIO With {.Login = row("LOGIN").ToString(), .Iniciales = row("INICIALES").ToString(), .Nombre = row("NOMBRE").ToString(), .Email = row("EMAIL").ToString()}
+            Return New CLS_USUARIO With {.Login = row("LOGIN").ToString(), .Password = row("PASSWORD").ToString(), .Iniciales = row("INICIALES").ToString(), .Nombre = row("NOMBRE").ToString(), .Email = row("EMAIL").ToString()}
         End Function
     End Class
 End Namespace

@@ -84,6 +84,11 @@ Namespace LORVAVEX.PROCNASA.DataAccess
             End Using
         End Function
 
+        ''' <summary>A SQL Server connection string; its database names the stand-in database.</summary>
+        Public Shared Function BuildSQLConnectionString(server As String, user As String, password As String, database As String) As String
+            Return String.Format("server={0};uid={1};pwd={2};database={3}", server, user, password, database)
+        End Function
+
         ''' <summary>SQLite keeps no stored procedures, so none exists.</summary>
         Public Shared Function StoreProcedureExists(name As String) As Boolean
             Return False
