@@ -63,7 +63,7 @@ Public Class CancelaNETCoreTests
     ''' <summary>The company, its certificate, the PAC account, series CONSREC and the configuration a cancellation needs.</summary>
     Private Shared Sub ReadyToCancel(production As Boolean)
         Exec($"INSERT INTO GeneralConfig (NUM_DOC, CFDIEnProduccion, CFDVersion, PSECFDI) VALUES (1, {If(production, 1, 0)}, 40, 0)")
-        Exec("INSERT INTO Compania (NUM_DOC, Rfc) VALUES (1, 'EMI010101AAA')")
+        Exec("UPDATE Compania SET Rfc = 'EMI010101AAA' WHERE NUM_DOC = 1")
         Exec($"INSERT INTO Certificados (NUM_DOC, PfxFile, PfxPassword, FechaInicial, FechaFinal) VALUES (1, 'csd.pfx', 'clave', '{Date.Today.AddYears(-1):yyyy-MM-dd}', '{Date.Today.AddYears(1):yyyy-MM-dd}')")
         Exec("INSERT INTO ConfiguracionPac (NUM_DOC, UsuarioPAC, PasswordPAC) VALUES (1, 'pac', 'secreto')")
         Exec("INSERT INTO Series (NUM_DOC, Serie, Folio) VALUES (1, 'CONSREC', 0)")

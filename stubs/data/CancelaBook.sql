@@ -50,3 +50,6 @@ CREATE TABLE IF NOT EXISTS ClasificacionUsuario (NUM_DOC INTEGER PRIMARY KEY, CV
 CREATE TABLE IF NOT EXISTS ClasificacionUsuario_DET (idDet INTEGER PRIMARY KEY, NUM_DOC INTEGER, Usuario_ TEXT);
 CREATE TABLE IF NOT EXISTS WebServiceConfig (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO NVARCHAR(50), FHA_ALTA DATETIME, Clave TEXT, Url TEXT);
 INSERT INTO dbCONF_BLOQ (DES_BLOQ, TABLA_ENC, TABLA_DET) VALUES ('ClasificacionUsuario', 'ClasificacionUsuario', 'ClasificacionUsuario_DET'), ('WebServiceConfig', 'WebServiceConfig', NULL), ('eFact_CompanyInfo', 'Compania', NULL);
+-- the sample company (book Compania, also opened by option E as eFact_CompanyInfo): the screens map invoices to projects by its RFC
+INSERT INTO Compania (NUM_DOC, CVE_ENC, USUARIO, Rfc, RazonSocial) VALUES (1, 1, 'admin', 'EKU9003173C9', 'Empresa de Ejemplo');
+UPDATE dbCONF_BLOQ SET FOL_ACT = 2 WHERE DES_BLOQ IN ('Compania', 'eFact_CompanyInfo');

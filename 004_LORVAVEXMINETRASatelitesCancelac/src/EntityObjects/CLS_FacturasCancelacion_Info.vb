@@ -12,12 +12,13 @@ Namespace EntityObjects
 
         ''' <summary>
         ''' Keep these numbers: Cancelacion is -1, so only the two pending states are zero or above.
-        ''' Cancelada (cancelled outright) is Cancelacion; Aceptada is a cancellation with acceptance.
+        ''' Cancelada (cancelled outright) is Cancelacion; Aceptada (a cancellation that awaits the
+        ''' client's acceptance) is RespuestaPendienteDeCliente.
         ''' </summary>
         Public Enum eTipoCancelacion
             Cancelacion = -1
             Cancelada = -1
-            Aceptada = -2
+            Aceptada = 0
             RespuestaPendienteDeCliente = 0
             RespuestaPendienteAProveedor = 1
 

@@ -15,11 +15,11 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBOOK.BusinessLayer.DefaultBooks
     Public Class CLS_CompaniaBAL
         Private Const BookName As String = "Compania"
 
-        ''' <summary>The company's data; its fields are empty while the book holds no row.</summary>
+        ''' <summary>The company's data, or Nothing while the book holds no row.</summary>
         Public Function GetCompaniaInfo() As CLS_CompaniaInfo
             Dim maestra As New DataLayer.CLS_MAESTRA
             Dim t = SqlHelper.ExecuteDatatable(String.Format("SELECT Rfc, RazonSocial FROM {0} WHERE NUM_DOC > 0 ORDER BY NUM_DOC", maestra.GetHeaderTableName(BookName)), maestra.ConnectionString)
-            If t.Rows.Count = 0 Then Return New CLS_CompaniaInfo
+            If t.Rows.Count = 0 Then Return Nothing
             Return New CLS_CompaniaInfo With {.Rfc = t.Rows(0)("Rfc").ToString(), .RazonSocial = t.Rows(0)("RazonSocial").ToString()}
         End Function
 

@@ -9,7 +9,7 @@ Imports LORVAVEX.MINETRA.Satelites.Facturak.EntityObjects
 
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.EntityObjects
     Public Class CLS_FacturasCancelacion_Info
-        ''' <summary>0 the issued invoices (clients, Facturak), 1 the received ones (suppliers, ValidaNet); a request saved as Cancelacion is 1.</summary>
+        ''' <summary>0 the issued invoices (clients, Facturak; the CFDI cancellations awaiting the client's answer), 1 the received ones (suppliers, ValidaNet); a request saved as Cancelacion is 1.</summary>
         Public Enum eTipoCancelacion
             Emitidos = 0
             Emitidas = 0
@@ -18,15 +18,13 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.EntityObjects
             Facturak = 0
             Pendiente = 0
             Facturak_CRONCancelaciones_ToClientes_Reception = 0
+            CFDI = 0
             Recibidos = 1
             Proveedores = 1
             ValidaNet = 1
             Cancelacion = 1
-            Cancelada = 1
             RespuestaPendienteAProveedor = 1
             Facturak_CRONCancelaciones_fromProveedores_Sender = 1
-            CFDI = 2
-            Aceptada = 3
         End Enum
 
         Public Class DetailsInfo
