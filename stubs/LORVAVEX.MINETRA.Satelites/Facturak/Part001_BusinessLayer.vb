@@ -156,10 +156,10 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
             Return SqlHelper.ExecuteDatatable(String.Format("SELECT * FROM {0} WHERE NUM_DOC IN ({1}) ORDER BY idDet", detail, String.Join(", ", p.Keys)), Connection(), p)
         End Function
 
-        ''' <summary>The date and time of the last consultation, or Nothing when there is none.</summary>
+        ''' <summary>The date and time of the last consultation in the culture's format (callers read it back with CDate), or Nothing when there is none.</summary>
         Public Function GetLastVerify() As String
             Dim value = SqlHelper.ExecuteScalar(String.Format("SELECT MAX(FechaConsulta_) FROM {0}", New CLS_MAESTRA().GetDetailTableName("eFactCancelacion")), Connection())
-            Return If(value Is Nothing OrElse IsDBNull(value), Nothing, Convert.ToDateTime(value).ToString("dd/MM/yyyy HH:mm:ss"))
+            Return If(value Is Nothing OrElse IsDBNull(value), Nothing, Convert.ToDateTime(value).ToString())
         End Function
 
         Public Function GetCancelacionesPorResponderSinEmisor() As List(Of CLS_FacturasCancelacion_Info)
