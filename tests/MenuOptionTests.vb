@@ -122,4 +122,20 @@ Public Class MenuOptionTests
             Environment.CurrentDirectory = previous
         End Try
     End Sub
+
+    <Fact>
+    Public Sub PcanbAutostart_AsksTheSatForTheClientsAnswersAndStoresThem()
+        Exec("INSERT INTO Series (Serie, Folio) VALUES ('CANC', 0), ('CONS', 0)")
+        Exec("INSERT INTO GeneralConfig (NUM_DOC, CFDIEnProduccion, CFDVersion, PSECFDI) VALUES (1, 1, 4, 0)")
+        Exec("INSERT INTO FoliosControl (NUM_DOC, FoliosComprados, FolioConsumidos) VALUES (1, 10, 0)")
+        Exec("INSERT INTO Certificados (NUM_DOC, PfxFile, FechaInicial, FechaFinal) VALUES (1, 'csd.pfx', '2000-01-01', '2100-01-01')")
+        Exec("INSERT INTO eFactCancelacion (NUM_DOC, Tipo, UUID, RFCEmisor, RFCReceptor, Total, EstatusCancelacion, FolioSerie, FolioNumber, FechaSolicitud) VALUES (50, 0, 'U-50', 'EKU9003173C9', 'CLI010101AAA', 232, 6, 'A', '50', '2026-12-01')")
+        Exec("INSERT INTO SATCfdiStatus VALUES ('U-50', 'EKU9003173C9', 'CLI010101AAA', 232, 'Cancelado', 'Cancelable con aceptación', 'Cancelado con aceptación')")
+
+        Perform("PCANB", {"0", "AUTOSTART"})
+
+        Dim row = Query("SELECT Estatus, EstatusCancelacion FROM eFactCancelacion WHERE UUID = 'U-50'").Rows(0)
+        Assert.Equal("CANCELADO", row("Estatus"))
+        Assert.Equal(CLng(LORVAVEX.MINETRA.Satelites.Facturak.CLS_ComprobanteInfo.eEstatusCancelacion.Cancelado_Con_Aceptacion_De_Prov), row("EstatusCancelacion"))
+    End Sub
 End Class
