@@ -68,9 +68,9 @@ Partial Public Class CancelacionCfdiForm
         _ReportNameGenericPayments As String)
 
         Dim conn As New SqlClient.SqlConnection(LORVAVEX.PROCNASA.GLOBAL.CONFIG.CONN_STRING_BOOK)
-        conn.Open()
 
         Try
+            conn.Open()
 
             Dim Stopw As New Stopwatch()
             Stopw.Start()
