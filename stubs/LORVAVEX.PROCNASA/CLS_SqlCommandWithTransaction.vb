@@ -20,16 +20,8 @@ Namespace LORVAVEX.PROCNASA.DataAccess
             Using cmd = Connection.CreateCommand()
                 cmd.Transaction = Transaction
                 cmd.CommandText = sql
-                If parameters IsNot Nothing Then
-                    For Each p In parameters
-                        cmd.Parameters.AddWithValue(p.Key, If(p.Value, DBNull.Value))
-                    Next
-                End If
-                Dim table As New DataTable()
-                Using reader = cmd.ExecuteReader()
-                    table.Load(reader)
-                End Using
-                Return table
+                SqlHelper.AddParameters(cmd, parameters)
+                Return SqlHelper.Fill(cmd)
             End Using
         End Function
 

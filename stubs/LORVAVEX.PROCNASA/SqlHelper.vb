@@ -56,12 +56,17 @@ Namespace LORVAVEX.PROCNASA.DataAccess
             Using conn = OpenConnection(connectionString), cmd = conn.CreateCommand()
                 cmd.CommandText = If(sql.TrimStart().StartsWith("("), "SELECT * FROM " & sql, sql)
                 AddParameters(cmd, parameters)
-                Dim table As New DataTable()
-                Using reader = cmd.ExecuteReader()
-                    table.Load(reader)
-                End Using
-                Return table
+                Return Fill(cmd)
             End Using
+        End Function
+
+        ''' <summary>The rows a command returns.</summary>
+        Friend Shared Function Fill(cmd As SqliteCommand) As DataTable
+            Dim table As New DataTable()
+            Using reader = cmd.ExecuteReader()
+                table.Load(reader)
+            End Using
+            Return table
         End Function
 
         Public Shared Function ExecuteDatatable(sql As String, connection As SqlClient.SqlConnection, timeout As Integer) As DataTable
@@ -94,7 +99,7 @@ Namespace LORVAVEX.PROCNASA.DataAccess
             Return False
         End Function
 
-        Private Shared Sub AddParameters(cmd As SqliteCommand, parameters As IDictionary(Of String, Object))
+        Friend Shared Sub AddParameters(cmd As SqliteCommand, parameters As IDictionary(Of String, Object))
             If parameters Is Nothing Then Return
             For Each p In parameters
                 cmd.Parameters.AddWithValue(p.Key, If(p.Value, DBNull.Value))
