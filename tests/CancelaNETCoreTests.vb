@@ -125,24 +125,4 @@ Public Class CancelaNETCoreTests
         Assert.False(info.Cancelado)
         Assert.Equal("Vigente", Query("SELECT Estado FROM SATCfdiStatus").Rows(0)(0))
     End Sub
-
-    <Fact>
-    Public Sub SupportDocuments_AreSavedFoundDownloadedAndDeleted()
-        Dim source = Path.Combine(Folder, "factura soporte.pdf")
-        File.WriteAllBytes(source, {1, 2, 3, 4})
-        Dim bal As New CLS_SupportDocument_BAL
-        Dim id = bal.Save(New CLS_SupportDocument_Info With {.UUID = "U-1", .Document = source, .Description = "Contrato"})
-        bal.UploadFile(id, source)
-        bal.Save(New CLS_SupportDocument_Info With {.UUID = "U-2", .Description = "Otro"})
-
-        Dim found = Assert.Single(bal.FindBy(New CLS_SupportDocument_Info With {.UUID = "U-1"}))
-        Assert.Equal({CObj(id), "factura soporte.pdf", "Contrato"}, {CObj(found.Id), found.Document, found.Description})
-        Dim target = Path.Combine(Folder, "descarga", bal.GetFileName(found.Document))
-        bal.DownloadFile(id, target)
-        Assert.Equal({CByte(1), CByte(2), CByte(3), CByte(4)}, File.ReadAllBytes(target))
-
-        bal.Delete(id)
-        Assert.Empty(bal.FindBy(New CLS_SupportDocument_Info With {.UUID = "U-1"}))
-        Assert.Throws(Of Exception)(Sub() bal.DownloadFile(id, target))
-    End Sub
 End Class

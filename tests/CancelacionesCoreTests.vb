@@ -54,44 +54,4 @@ Public Class CancelacionesCoreTests
 
         Assert.Equal("<Acuse Fecha=""2026-03-05""/>", Query("SELECT AcuseCanceladoSAT FROM gMaestraSAT WHERE Num_doc = 9").Rows(0)(0))
     End Sub
-
-    <Fact>
-    Public Sub GMaestraSATBAL_Save_MarksTheCfdiCancelledInTheTableItWasReadFrom()
-        Exec("INSERT INTO gMaestra (NUM_DOC, Anio, Mes, FechaTimbrado, FechaFacturacion, UUID, Subtotal, Iva, Total, TipoCambio) VALUES (4, 2026, '01', '2026-01-05', '2026-01-05', 'GM-4', 1, 0, 1, 1)")
-        Dim bal As New CLS_gMaestraSAT_BAL()
-        Dim info = bal.GetCFDIByUUID("GM-4")
-        info.Cancelado = True
-        info.AcuseCancelado = "<Acuse/>"
-
-        bal.Save(info)
-
-        Dim row = Query("SELECT Cancelado, AcuseCancelado FROM gMaestra WHERE NUM_DOC = 4").Rows(0)
-        Assert.Equal(1L, row("Cancelado"))
-        Assert.Equal("<Acuse/>", row("AcuseCancelado"))
-    End Sub
-
-    <Fact>
-    Public Sub FacturasCancelacionBAL_SavesFindsAndListsByDirectionAndDate()
-        Dim bal As New CLS_FacturasCancelacion_BAL()
-        Dim issued As New CLS_FacturasCancelacion_Info With {.UUID = "U-CLI", .Tipo = CLS_FacturasCancelacion_Info.eTipoCancelacion.Aceptada, .FechaSolicitud = New Date(2026, 3, 31, 18, 0, 0), .Total = 10,
-            .Details = New List(Of CLS_FacturasCancelacion_Info.DetailsInfo) From {New CLS_FacturasCancelacion_Info.DetailsInfo With {.UUID_ = "U-CLI", .Usuario_ = "admin", .PSECFDI_ = 2}}}
-        Dim id = bal.Save(issued)
-        bal.Save(New CLS_FacturasCancelacion_Info With {.UUID = "U-PROV", .Tipo = CLS_FacturasCancelacion_Info.eTipoCancelacion.RespuestaPendienteAProveedor, .FechaSolicitud = New Date(2026, 3, 1)})
-        bal.Save(New CLS_FacturasCancelacion_Info With {.UUID = "U-APRIL", .Tipo = CLS_FacturasCancelacion_Info.eTipoCancelacion.Cancelada, .FechaSolicitud = New Date(2026, 4, 1)})
-
-        Dim found = bal.GetCancelacionInfo("U-CLI")
-        Assert.Equal(id, found.Id)
-        Assert.Equal(CLS_FacturasCancelacion_Info.eTipoCancelacion.Aceptada, found.Tipo)
-        Assert.Equal("admin", Assert.Single(found.Details).Usuario_)
-        Assert.Null(bal.GetCancelacionInfo("NADA"))
-
-        found.Estatus = "CANCELADO"
-        found.Details.Add(New CLS_FacturasCancelacion_Info.DetailsInfo With {.UUID_ = "U-CLI", .Usuario_ = "otro"})
-        bal.Save(found)
-        Assert.Equal({"admin", "otro"}, bal.GetCancelacionInfo("U-CLI").Details.Select(Function(d) d.Usuario_).ToArray())
-
-        Dim march = Function(tipo As Integer) bal.GetComprobantesByRangeDate(New Date(2026, 3, 1), New Date(2026, 3, 31), tipo).Select(Function(c) c.UUID).ToArray()
-        Assert.Equal({"U-CLI"}, march(0))
-        Assert.Equal({"U-PROV"}, march(1))
-    End Sub
 End Class

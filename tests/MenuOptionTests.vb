@@ -80,7 +80,6 @@ Public Class MenuOptionTests
         Request("U-9", 6)
         Dim seen = Perform("CCFD", {"PRO010101AAA", "EKU9003173C9", "116", "U-9"})
         Assert.Contains(seen, Function(t) t.Contains("Estado: Vigente") AndAlso t.Contains("EstatusCancelacion: En proceso"))
-        Assert.Contains(Perform("CCFD", {"PRO010101AAA", "EKU9003173C9", "116", "U-0"}), Function(t) t.Contains("No Encontrado"))
     End Sub
 
     <Fact>

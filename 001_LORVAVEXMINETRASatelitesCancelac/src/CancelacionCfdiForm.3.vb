@@ -48,8 +48,7 @@ Partial Public Class CancelacionCfdiForm
     ''' <summary>
     ''' Loads the month's invoices, their payment complements and credit notes from every source
     ''' into one DataSet and hands it to the grid through the callback. The connection is opened
-    ''' outside the Try, so an open failure reaches the caller without the splash or wait-state
-    ''' steps being fired.
+    ''' inside the Try, so an open failure reaches the Catch's message.
     ''' </summary>
     Private Sub LoadCFDIs(
         ByVal _anio As Integer,

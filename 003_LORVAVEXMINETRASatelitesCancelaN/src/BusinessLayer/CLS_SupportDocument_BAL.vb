@@ -48,8 +48,9 @@ Namespace BusinessLayer
             SqlHelper.ExecuteNonQuery(String.Format("DELETE FROM {0} WHERE NUM_DOC = @id", m_Maestra.GetHeaderTableName(BookName)), m_Maestra.ConnectionString, New Dictionary(Of String, Object) From {{"@id", Id}})
         End Sub
 
-        ''' <summary>Keeps the file with the record, whose Document becomes the file's name.</summary>
+        ''' <summary>Keeps the file with the record, whose Document becomes the file's name; the document already attached to the record stays as it is.</summary>
         Public Sub UploadFile(Id As Integer, filePath As String)
+            If filePath = Attachments().GetFileName(BookId(), "E", Id, "Document") Then Exit Sub
             Dim name = GetFileName(filePath)
             Attachments().SaveFile(BookId(), "E", Id, "Document", name, File.ReadAllBytes(filePath))
             SqlHelper.ExecuteNonQuery(String.Format("UPDATE {0} SET Document = @name WHERE NUM_DOC = @id", m_Maestra.GetHeaderTableName(BookName)), m_Maestra.ConnectionString, New Dictionary(Of String, Object) From {{"@name", name}, {"@id", Id}})

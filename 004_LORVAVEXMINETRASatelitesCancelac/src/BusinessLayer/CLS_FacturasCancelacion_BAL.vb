@@ -39,7 +39,9 @@ Namespace BusinessLayer
                 values(CLS_FacturasCancelacion_Info.FieldNames.Id) = Info.Id
                 Insert(m_Book.GetHeaderTableName(BookName), values)
             Else
-                SqlHelper.ExecuteNonQuery(String.Format("UPDATE {0} SET {1} WHERE NUM_DOC = {2}", m_Book.GetHeaderTableName(BookName), String.Join(", ", values.Keys.Select(Function(k) String.Format("{0} = @{0}", k))), Info.Id), m_Book.ConnectionString, Parameters(values))
+                Dim updateParameters = Parameters(values)
+                updateParameters("@NUM_DOC") = Info.Id
+                SqlHelper.ExecuteNonQuery(String.Format("UPDATE {0} SET {1} WHERE NUM_DOC = @NUM_DOC", m_Book.GetHeaderTableName(BookName), String.Join(", ", values.Keys.Select(Function(k) String.Format("{0} = @{0}", k)))), m_Book.ConnectionString, updateParameters)
             End If
             For Each detail In If(Info.Details, New List(Of CLS_FacturasCancelacion_Info.DetailsInfo)).Where(Function(d) d.Id = 0)
                 Dim detailValues = ColumnValues(detail, GetType(CLS_FacturasCancelacion_Info.FieldNames.Details))
