@@ -2,8 +2,10 @@
 ' database (database=X or Initial Catalog=X) is the SQLite file X.sqlite in the folder named by
 ' CANCELANET_DATA (default: the working folder). A missing file is created from X.sql in that folder
 ' when there is one. SQL is run as it is given, but for a parenthesised query followed by ORDER BY,
-' which SQL Server takes and SQLite reads as SELECT * FROM (query): what else SQLite can't run fails
-' with SQLite's message.
+' which SQL Server takes and SQLite reads as SELECT * FROM (query), and two T-SQL forms ExecuteNonQuery
+' takes as SQL Server does: IF OBJECT_ID('name') IS NULL <statement> runs the statement only when no
+' table of that name exists; CREATE PROCEDURE / ALTER PROCEDURE name keep the procedure's text under
+' its name in table dbPROCEDURES. What else SQLite can't run fails with SQLite's message.
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
@@ -75,6 +77,19 @@ Namespace LORVAVEX.PROCNASA.DataAccess
 
         Public Shared Function ExecuteNonQuery(sql As String, connectionString As String, Optional parameters As IDictionary(Of String, Object) = Nothing) As Integer
             Using conn = OpenConnection(connectionString), cmd = conn.CreateCommand()
+                Dim ifMissing = Regex.Match(sql, "^\s*IF\s+OBJECT_ID\s*\(\s*'([^']+)'\s*\)\s+IS\s+NULL\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                If ifMissing.Success Then
+                    cmd.CommandText = "SELECT COUNT(*) FROM sqlite_master WHERE type = 'table' AND name = @name COLLATE NOCASE"
+                    cmd.Parameters.AddWithValue("@name", ifMissing.Groups(1).Value)
+                    If CLng(cmd.ExecuteScalar()) > 0 Then Return -1
+                    cmd.Parameters.Clear()
+                    sql = ifMissing.Groups(2).Value
+                End If
+                Dim procedure = Regex.Match(sql, "^\s*(CREATE|ALTER)\s+PROCEDURE\s+([^\s(]+)", RegexOptions.IgnoreCase)
+                If procedure.Success Then
+                    parameters = New Dictionary(Of String, Object) From {{"@name", procedure.Groups(2).Value}, {"@text", sql}}
+                    sql = ProceduresTable & If(procedure.Groups(1).Value.ToUpper() = "CREATE", "INSERT INTO dbPROCEDURES (Name, Text) VALUES (@name, @text)", "UPDATE dbPROCEDURES SET Text = @text WHERE Name = @name")
+                End If
                 cmd.CommandText = sql
                 AddParameters(cmd, parameters)
                 Return cmd.ExecuteNonQuery()
@@ -94,9 +109,11 @@ Namespace LORVAVEX.PROCNASA.DataAccess
             Return String.Format("server={0};uid={1};pwd={2};database={3}", server, user, password, database)
         End Function
 
-        ''' <summary>SQLite keeps no stored procedures, so none exists.</summary>
+        Private Const ProceduresTable As String = "CREATE TABLE IF NOT EXISTS dbPROCEDURES (Name TEXT PRIMARY KEY COLLATE NOCASE, Text TEXT); "
+
+        ''' <summary>Whether the system database keeps the procedure (see ExecuteNonQuery).</summary>
         Public Shared Function StoreProcedureExists(name As String) As Boolean
-            Return False
+            Return CLng(ExecuteScalar(ProceduresTable & "SELECT COUNT(*) FROM dbPROCEDURES WHERE Name = @name", [GLOBAL].CONFIG.SystemConnectionString, New Dictionary(Of String, Object) From {{"@name", name}})) > 0
         End Function
 
         Friend Shared Sub AddParameters(cmd As SqliteCommand, parameters As IDictionary(Of String, Object))
