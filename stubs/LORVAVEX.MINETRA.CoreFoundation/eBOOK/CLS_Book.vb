@@ -46,7 +46,7 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBOOK.BusinessLayer
                 existing = SqlHelper.ExecuteDatatable(String.Format("SELECT * FROM {0} WHERE 1 = 0", tableName), ConnectionString, Nothing)
             Catch ex As Exception
                 SqlHelper.ExecuteNonQuery(String.Format("CREATE TABLE {0} ({1})", tableName, keys), ConnectionString)
-                existing = New DataTable()
+                existing = SqlHelper.ExecuteDatatable(String.Format("SELECT * FROM {0} WHERE 1 = 0", tableName), ConnectionString, Nothing)
             End Try
             For Each f In fields
                 If existing.Columns.Contains(f.FieldName) Then Continue For
