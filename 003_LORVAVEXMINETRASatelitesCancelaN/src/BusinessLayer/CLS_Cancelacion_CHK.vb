@@ -88,12 +88,12 @@ Public Class CLS_Cancelacion_CHK
 
                 'Crear Stored Procedure de Cancelaciones Pendientes y el reporte
                 If CONFIG.LicenseSerial = "CLTE-DEMO-XXX0-0000" Then
-                    Dim brcancelacion As New CLS_FacturasCancelacion_BAL()
-                    Call New CLS_Cancelacion_DAL().CreateStoredProcedureCancelacionesPendientes()
+                    Dim brcancelacion As New CLS_Cancelacion_DAL()
+                    brcancelacion.CreateStoredProcedureCancelacionesPendientes()
                     CLS_FacturasCancelacion_BAL.GetOrCreateReportCancelacionesPendientes()
                 Else
-                    Dim blc As New CLS_FacturasCancelacion_BAL
-                    Call New CLS_Cancelacion_DAL().CreateStoredProcedureCancelacionesPendientes()
+                    Dim blc As New CLS_Cancelacion_DAL
+                    blc.CreateStoredProcedureCancelacionesPendientes()
                     CLS_FacturasCancelacion_BAL.GetOrCreateReportCancelacionesPendientes()
                 End If
 
