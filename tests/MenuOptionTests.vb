@@ -137,4 +137,24 @@ Public Class MenuOptionTests
         Assert.Equal("CANCELADO", row("Estatus"))
         Assert.Equal(CLng(LORVAVEX.MINETRA.Satelites.Facturak.CLS_ComprobanteInfo.eEstatusCancelacion.Cancelado_Con_Aceptacion_De_Prov), row("EstatusCancelacion"))
     End Sub
+
+    <Fact>
+    Public Sub Chk_CreatesBooksSeriesPacDefaultsTemplateAndProcedureThenStopsAtTheCatalogue()
+        Dim previous = Threading.Thread.CurrentThread.CurrentCulture
+        ' The catalogue step reads the short date as dd/MM/yyyy.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-MX")
+        Try
+            For Each kept In {"CREATE", "ALTER"}
+                Assert.Contains(Perform("CHK", {}), Function(t) t.Contains("ExecuteCHK: SaveCatalog: SaveCatalog: Save MotivoCancelacion: TruncateBookTable"))
+                ' The schema's 17 books and FoliosConsumidos, TipoOperacion and MotivoCancelacion.
+                Assert.Equal(20L, Query("SELECT COUNT(*) FROM dbCONF_BLOQ").Rows(0)(0))
+                Assert.Equal("CA CAE", String.Join(" ", Query("SELECT Serie FROM Series ORDER BY Serie").Rows.Cast(Of DataRow)().Select(Function(r) r(0))))
+                Assert.Equal(1L, Query("SELECT COUNT(*) FROM ConfiguracionPac").Rows(0)(0))
+                Assert.Equal(1L, Query("SELECT COUNT(*) FROM dbMAILTEMPLATES").Rows(0)(0))
+                Assert.StartsWith(kept & " PROCEDURE", CStr(Query("SELECT Text FROM dbPROCEDURES WHERE Name = 'SP_CancelaNet_CancelacionesPendientes'").Rows(0)(0)))
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = previous
+        End Try
+    End Sub
 End Class
