@@ -13,14 +13,14 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.CHK_NET.EntityObjects
 End Namespace
 
 Namespace LORVAVEX.MINETRA.CoreFoundation.Chk_Net.BusinessLayer
-    ''' <summary>The licence service: it can't be reached here, so it is inactive and refuses every request.</summary>
+    ''' <summary>The licence service: it can't be reached here, so it is inactive and refuses every request (it knows no project).</summary>
     Partial Public Class CLS_LicenseServiceProxy
         Public Function LicenseServiceActive() As Boolean
             Return False
         End Function
 
         Public Function GetProject(id As Integer) As CHK_NET.EntityObjects.CLS_ProjectInfo
-            Throw New Exception("El servicio de licencias no está disponible.")
+            Return Nothing
         End Function
     End Class
 End Namespace
