@@ -7,6 +7,10 @@ Imports Xunit
 Public Class MenuOptionTests
     Public Sub New()
         NewDataFolder()
+        ' Mono keeps a form closed while it loads (an automatic run) in Application.OpenForms; each test starts without it, as a new process would.
+        For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.IsDisposed).ToList()
+            GetType(Application).GetMethod("RemoveForm", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {f})
+        Next
     End Sub
 
     ''' <summary>
@@ -122,14 +126,23 @@ Public Class MenuOptionTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub PcanbAutostart_AsksTheSatForTheClientsAnswersAndStoresThem()
-        Exec("INSERT INTO Series (Serie, Folio) VALUES ('CANC', 0), ('CONS', 0)")
+    ''' <summary>Series CANC and CONS at those folios, a CFDI 4.0 configuration with folios bought and a certificate in force, and a client's request U-n the SAT holds with that status.</summary>
+    Private Shared Sub ReadyToConsult(canc As Integer, cons As Integer, n As Integer, estado As String, estatusCancelacion As String)
+        Exec(String.Format("INSERT INTO Series (Serie, Folio) VALUES ('CANC', {0}), ('CONS', {1})", canc, cons))
         Exec("INSERT INTO GeneralConfig (NUM_DOC, CFDIEnProduccion, CFDVersion, PSECFDI) VALUES (1, 1, 4, 0)")
         Exec("INSERT INTO FoliosControl (NUM_DOC, FoliosComprados, FolioConsumidos) VALUES (1, 10, 0)")
         Exec("INSERT INTO Certificados (NUM_DOC, PfxFile, FechaInicial, FechaFinal) VALUES (1, 'csd.pfx', '2000-01-01', '2100-01-01')")
-        Exec("INSERT INTO eFactCancelacion (NUM_DOC, Tipo, UUID, RFCEmisor, RFCReceptor, Total, EstatusCancelacion, FolioSerie, FolioNumber, FechaSolicitud) VALUES (50, 0, 'U-50', 'EKU9003173C9', 'CLI010101AAA', 232, 6, 'A', '50', '2026-12-01')")
-        Exec("INSERT INTO SATCfdiStatus VALUES ('U-50', 'EKU9003173C9', 'CLI010101AAA', 232, 'Cancelado', 'Cancelable con aceptación', 'Cancelado con aceptación')")
+        ClientRequest(n, estado, estatusCancelacion)
+    End Sub
+
+    Private Shared Sub ClientRequest(n As Integer, estado As String, estatusCancelacion As String)
+        Exec(String.Format("INSERT INTO eFactCancelacion (NUM_DOC, Tipo, UUID, RFCEmisor, RFCReceptor, Total, EstatusCancelacion, FolioSerie, FolioNumber, FechaSolicitud) VALUES ({0}, 0, 'U-{0}', 'EKU9003173C9', 'CLI010101AAA', 232, 6, 'A', '{0}', '2026-12-01')", n))
+        Exec(String.Format("INSERT INTO SATCfdiStatus VALUES ('U-{0}', 'EKU9003173C9', 'CLI010101AAA', 232, '{1}', 'Cancelable con aceptación', '{2}')", n, estado, estatusCancelacion))
+    End Sub
+
+    <Fact>
+    Public Sub PcanbAutostart_AsksTheSatForTheClientsAnswersAndStoresThem()
+        ReadyToConsult(0, 0, 50, "Cancelado", "Cancelado con aceptación")
 
         Perform("PCANB", {"0", "AUTOSTART"})
 
@@ -156,5 +169,18 @@ Public Class MenuOptionTests
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = previous
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub Mcan_ConsultsWithTheSeriesNextFoliosAndAdvancesThem()
+        ReadyToConsult(120, 340, 50, "Cancelado", "Cancelado con aceptación")
+        ClientRequest(51, "Vigente", "En proceso")
+
+        Perform("MCAN", {"0"})
+
+        Assert.Equal({"50 CANC 120", "51 CONS 340"}, Query("SELECT NUM_DOC || ' ' || FolioSerie_ || ' ' || FolioNumber_ FROM eFactCancelacion_DET ORDER BY NUM_DOC").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Assert.Equal({"CANCELADO", ""}, Query("SELECT IFNULL(Estatus, '') FROM eFactCancelacion ORDER BY NUM_DOC").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        Assert.Equal({121L, 341L}, Query("SELECT Folio FROM Series ORDER BY Serie").Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))))
+        Assert.Equal(2L, Query("SELECT FolioConsumidos FROM FoliosControl").Rows(0)(0))
     End Sub
 End Class

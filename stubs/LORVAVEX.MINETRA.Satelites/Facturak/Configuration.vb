@@ -110,10 +110,15 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
             Return BookStructures.Make(assemblyName, BookName, "Series y folios", {"Serie", "CLAVE"}, {"Folio", "NUMERO"}, {"Descripcion", "TEXTO"})
         End Function
 
-        ''' <summary>The series with that folio, read inside the caller's transaction; Nothing when it doesn't exist.</summary>
+        ''' <summary>The series with that folio, read inside the caller's transaction; Nothing when it doesn't exist. Folio 0 takes the series' next folio: the series and the consumed folios advance (on a connection of their own: the stand-in database takes one writer at a time, and the caller saves on other connections before it commits).</summary>
         Public Function GetSerieFolio(serie As String, folio As Integer, transaction As PROCNASA.DataAccess.CLS_SqlCommandWithTransaction, lockRow As Boolean) As CLS_SerieInfo
-            Dim t = transaction.ExecuteDatatable(String.Format("SELECT * FROM {0} WHERE Serie = @serie AND Folio = @folio", New CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA().GetHeaderTableName(BookName)),
-                                                 New Dictionary(Of String, Object) From {{"@serie", serie}, {"@folio", folio}})
+            Dim maestra = New CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA()
+            Dim params = New Dictionary(Of String, Object) From {{"@serie", serie}, {"@folio", folio}}
+            Dim t = transaction.ExecuteDatatable(String.Format("SELECT * FROM {0} WHERE Serie = @serie AND (@folio = 0 OR Folio = @folio)", maestra.GetHeaderTableName(BookName)), params)
+            If t.Rows.Count > 0 AndAlso folio = 0 Then
+                SqlHelper.ExecuteNonQuery(String.Format("UPDATE {0} SET Folio = Folio + 1 WHERE Serie = @serie", maestra.GetHeaderTableName(BookName)), Connection(), params)
+                SqlHelper.ExecuteNonQuery(String.Format("UPDATE {0} SET FolioConsumidos = FolioConsumidos + 1 WHERE NUM_DOC > 0", maestra.GetHeaderTableName("FoliosControl")), Connection())
+            End If
             Return If(t.Rows.Count = 0, Nothing, Fill(Of CLS_SerieInfo)(t.Rows(0)))
         End Function
     End Class
