@@ -53,3 +53,7 @@ INSERT INTO dbCONF_BLOQ (DES_BLOQ, TABLA_ENC, TABLA_DET) VALUES ('ClasificacionU
 -- the sample company (book Compania, also opened by option E as eFact_CompanyInfo): the screens map invoices to projects by its RFC
 INSERT INTO Compania (NUM_DOC, CVE_ENC, USUARIO, Rfc, RazonSocial) VALUES (1, 1, 'admin', 'EKU9003173C9', 'Empresa de Ejemplo');
 UPDATE dbCONF_BLOQ SET FOL_ACT = 2 WHERE DES_BLOQ IN ('Compania', 'eFact_CompanyInfo');
+-- the CFDI stores of Facturak (eFact_Comprobantes) and ValidaNet (eFact_ReceivedCFD) as the stand-ins read them: MOD_Funciones (UUID, XML, AcuseCancelado) and the received CFDIs
+CREATE TABLE eFact_Comprobantes (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, UUID TEXT, XML TEXT, AcuseCancelado TEXT);
+CREATE TABLE eFact_ReceivedCFD (NUM_DOC INTEGER PRIMARY KEY, CVE_ENC INTEGER, USUARIO TEXT, FHA_ALTA DATETIME, UUID TEXT, XML TEXT, AcuseCancelado TEXT, EmisorRFC TEXT, ReceptorRfc TEXT, EmisorName TEXT, ReceptorName TEXT, FolioSeries TEXT, FolioNumber TEXT, Total FLOAT, InvoiceDate DATETIME, OperationType INTEGER, ComprobanteBookId INTEGER, OperationId INTEGER, OperationBookId INTEGER);
+INSERT INTO dbCONF_BLOQ (DES_BLOQ, TABLA_ENC) VALUES ('eFact_Comprobantes', 'eFact_Comprobantes'), ('eFact_ReceivedCFD', 'eFact_ReceivedCFD');
