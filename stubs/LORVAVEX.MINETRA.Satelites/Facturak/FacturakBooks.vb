@@ -48,14 +48,14 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
             SqlHelper.ExecuteNonQuery(String.Format("UPDATE {0} SET {1} WHERE NUM_DOC = @Id__", New CLS_MAESTRA().GetHeaderTableName(book), String.Join(", ", values.Keys.Select(Function(k) k & " = @" & k))), Connection(), params)
         End Sub
 
-        ''' <summary>The values of an entity's properties that are columns of the book (enums as numbers).</summary>
+        ''' <summary>The values of an entity's properties that are columns of the book (enums as numbers, an unset date as NULL).</summary>
         Public Function Values(book As String, entity As Object) As Dictionary(Of String, Object)
             Dim columns = SqlHelper.ExecuteDatatable(String.Format("SELECT * FROM {0} WHERE 1 = 0", New CLS_MAESTRA().GetHeaderTableName(book)), Connection()).Columns
             Dim result As New Dictionary(Of String, Object)
             For Each p In entity.GetType().GetProperties()
                 If p.Name = "Id" OrElse Not columns.Contains(p.Name) Then Continue For
                 Dim value = p.GetValue(entity)
-                result(p.Name) = If(value IsNot Nothing AndAlso value.GetType().IsEnum, Convert.ToInt32(value), value)
+                result(p.Name) = If(value IsNot Nothing AndAlso value.GetType().IsEnum, Convert.ToInt32(value), If(Date.MinValue.Equals(value), DBNull.Value, value))
             Next
             Return result
         End Function
