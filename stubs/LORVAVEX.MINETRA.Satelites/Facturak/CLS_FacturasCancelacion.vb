@@ -93,7 +93,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
         End Function
 
         Public Sub UpdateEstatusCancelacion(info As CLS_FacturasCancelacion_Info)
-            Update(BookName, info.Id, New Dictionary(Of String, Object) From {{"Estatus", info.Estatus}, {"EstatusCancelacion", CInt(info.EstatusCancelacion)}, {"FechaCancelacion", If(info.FechaCancelacion = Date.MinValue, DBNull.Value, CObj(info.FechaCancelacion))}})
+            Update(BookName, info.Id, New Dictionary(Of String, Object) From {{"Estatus", info.Estatus}, {"EstatusCancelacion", CInt(info.EstatusCancelacion)}, {"FechaCancelacion", If(info.FechaCancelacion = Date.MinValue, DBNull.Value, CObj(info.FechaCancelacion))}, {"MotivoCancelacion", info.MotivoCancelacion}})
         End Sub
 
         ''' <summary>Inserts (Id 0) or updates the cancellation and adds its new consultations. Returns its Id.</summary>
