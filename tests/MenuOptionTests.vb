@@ -159,8 +159,8 @@ Public Class MenuOptionTests
         Try
             For Each kept In {"CREATE", "ALTER"}
                 Assert.Contains(Perform("CHK", {}), Function(t) t.Contains("ExecuteCHK: SaveCatalog: SaveCatalog: Save MotivoCancelacion: TruncateBookTable"))
-                ' The schema's 17 books and FoliosConsumidos, TipoOperacion and MotivoCancelacion.
-                Assert.Equal(20L, Query("SELECT COUNT(*) FROM dbCONF_BLOQ").Rows(0)(0))
+                ' The schema's 19 books and FoliosConsumidos, TipoOperacion and MotivoCancelacion.
+                Assert.Equal(22L, Query("SELECT COUNT(*) FROM dbCONF_BLOQ").Rows(0)(0))
                 Assert.Equal("CA CAE", String.Join(" ", Query("SELECT Serie FROM Series ORDER BY Serie").Rows.Cast(Of DataRow)().Select(Function(r) r(0))))
                 Assert.Equal(1L, Query("SELECT COUNT(*) FROM ConfiguracionPac").Rows(0)(0))
                 Assert.Equal(1L, Query("SELECT COUNT(*) FROM dbMAILTEMPLATES").Rows(0)(0))
