@@ -27,8 +27,8 @@ Public Class CancelacionesFormsTests
         End Try
     End Function
 
-    ''' <summary>Runs the action and closes every message box it opens; returns their texts.</summary>
-    Private Shared Function AnsweringMessageBoxes(action As Action) As List(Of String)
+    ''' <summary>Runs the action and closes every message box it opens (a file dialog opens the file given); returns their texts.</summary>
+    Private Shared Function AnsweringMessageBoxes(action As Action, Optional fileName As String = Nothing) As List(Of String)
         Dim texts As New List(Of String)
         Using timer As New Timer With {.Interval = 200}
             AddHandler timer.Tick, Sub()
@@ -37,6 +37,9 @@ Public Class CancelacionesFormsTests
                                                Dim body = f.GetType().GetField("msgbox_text", Flags)
                                                texts.Add(f.Text & ": " & If(body Is Nothing, "", CStr(body.GetValue(f))))
                                                f.Close()
+                                           ElseIf fileName IsNot Nothing AndAlso f.Visible AndAlso TypeOf f.AcceptButton Is Button Then
+                                               f.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                                               DirectCast(f.AcceptButton, Button).PerformClick()
                                            End If
                                        Next
                                    End Sub
@@ -120,6 +123,34 @@ Public Class CancelacionesFormsTests
             Dim row = Query("SELECT Estatus, FechaCancelacion FROM eFactCancelacion WHERE NUM_DOC = 1").Rows(0)
             Assert.Equal(expected, row("Estatus"))
             Assert.Equal(expected = "CANCELADO", Not IsDBNull(row("FechaCancelacion")) AndAlso CDate(row("FechaCancelacion")).Date = Today)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancelarComprobantes_LoadsAnExcelFileWithBlankCells_AndMarksTheRowsThatCannotBeCancelled()
+        Dim file = Path.Combine(Environment.GetEnvironmentVariable("CANCELANET_DATA"), "cancelar.xlsx")
+        Dim rows = {"FechaEmision|FechaTimbrado|Serie|Folio|RFCEmisor|RFCReceptor|UUID|Total|MotivoSAT|FolioSustitucion",
+                    "2026-03-01|2026-03-01|F|1|EKU9003173C9|XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789ab|116|02|",
+                    "2026-03-01|2026-03-01|F|2|EKU9003173C9|XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789ac|116|01|",
+                    "2026-03-01|2026-03-01|F|3||XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789ad|116|02|"}
+        Using wb As New ClosedXML.Excel.XLWorkbook()
+            Dim ws = wb.Worksheets.Add("Hoja1")
+            For r = 0 To rows.Length - 1
+                Dim values = rows(r).Split("|"c)
+                For c = 0 To values.Length - 1
+                    If values(c) <> "" Then ws.Cell(r + 1, c + 1).Value = values(c) ' blank cells stay blank
+                Next
+            Next
+            wb.SaveAs(file)
+        End Using
+        Using form As New CancelaNET.Forms.CancelarComprobantesForm()
+            form.Show()
+            Dim shown = AnsweringMessageBoxes(Sub() Invoke(form, "CargarExcelBarButtonItem_ItemClick", Nothing, Nothing), file)
+
+            Assert.Empty(shown)
+            Dim table = CType(CType(Member(form, "DataGridControl"), DevExpress.XtraGrid.GridControl).DataSource, DataTable)
+            Assert.Equal({"", "Se requiere ingresar el Folio de Sustitución", "Se requiere ingresar el RFC Emisor"}, table.Rows.Cast(Of DataRow).Select(Function(r) r("Observaciones").ToString()))
+            Assert.Equal({True, False, False}, table.Rows.Cast(Of DataRow).Select(Function(r) CBool(r("IsValid"))))
         End Using
     End Sub
 End Class

@@ -131,7 +131,7 @@ Namespace LORVAVEX.MINETRA.Tools
                             For i = 0 To Math.Min(reader.FieldCount, table.Columns.Count) - 1
                                 Dim v = reader.GetValue(i)
                                 If v Is Nothing Then
-                                    values(i) = DBNull.Value
+                                    values(i) = ""
                                 Else
                                     values(i) = If(TypeOf v Is Date, DirectCast(v, Date).ToString("yyyy-MM-dd HH:mm:ss"), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
                                     empty = False
