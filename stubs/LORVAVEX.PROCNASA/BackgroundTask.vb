@@ -1,5 +1,5 @@
 ' Stand-in for the maker's PROCNASA background tasks: a worker thread that reports its steps to the
-' screen through GralCallBack.
+' screen through GralCallBack, raised on the thread that created the callback.
 Imports System.Threading
 
 Namespace LORVAVEX.PROCNASA.BackgroundTask
@@ -23,9 +23,17 @@ Namespace LORVAVEX.PROCNASA.BackgroundTask
         Public Event GralCallBack(sender As Object, e As CLS_BackgroundResponse)
         Public Property ThreadToRun As Thread
         Public ReadOnly Property CancellationPending As Boolean
+        Private ReadOnly Context As SynchronizationContext = SynchronizationContext.Current
+        Private ReadOnly Creator As Thread = Thread.CurrentThread
 
+        ''' <summary>Raises GralCallBack on the creating thread, through its synchronization context when called from another.</summary>
         Public Sub FireEvent(info As CLS_BackgroundResponseInfo)
-            RaiseEvent GralCallBack(Me, New CLS_BackgroundResponse With {.Response = info})
+            Dim e As New CLS_BackgroundResponse With {.Response = info}
+            If Context Is Nothing OrElse Thread.CurrentThread Is Creator Then
+                RaiseEvent GralCallBack(Me, e)
+            Else
+                Context.Send(Sub(state) RaiseEvent GralCallBack(Me, e), Nothing)
+            End If
         End Sub
 
         Public Sub RunMethod(thread As Thread)
