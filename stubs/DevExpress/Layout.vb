@@ -197,6 +197,7 @@ Namespace DevExpress.XtraLayout
                     If ci.AppearanceItemCaption.ForeColor <> Color.Empty Then ci.CaptionLabel.ForeColor = ci.AppearanceItemCaption.ForeColor
                     ci.CaptionLabel.Bounds = New Rectangle(place.Left + 2, place.Top + 2, labelWidth, Math.Min(place.Height - 4, 22))
                     ci.CaptionLabel.Visible = shown
+                    ci.CaptionLabel.BringToFront()
                 End If
                 If Not Controls.Contains(ci.Control) Then Controls.Add(ci.Control)
                 Dim bounds As New Rectangle(place.Left + 2 + labelWidth, place.Top + 2, Math.Max(10, place.Width - 4 - labelWidth), Math.Max(10, place.Height - 4))
