@@ -70,8 +70,28 @@ Public MustInherit Class ConfigRibbonForm
         End Try
     End Sub
 
-    ''' <summary>A grid over a list, editable in place.</summary>
-    Protected Shared Function NewGrid() As DataGridView
-        Return New DataGridView With {.Dock = DockStyle.Fill, .AllowUserToAddRows = True, .AllowUserToDeleteRows = True, .BackgroundColor = SystemColors.Window, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
+    ''' <summary>
+    ''' A grid of the named text columns, editable in place. Its rows are its own, not a bound list's: under Mono a grid
+    ''' bound to a list ends the program or loses the values when the user adds a row. Mono also leaves the keyboard
+    ''' elsewhere when the grid is clicked again after an edit, so a click gives it the focus.
+    ''' </summary>
+    Protected Shared Function NewGrid(ParamArray columns As String()) As DataGridView
+        Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .AllowUserToAddRows = True, .AllowUserToDeleteRows = True, .BackgroundColor = SystemColors.Window, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
+        For Each column In columns
+            grid.Columns.Add(column, column)
+        Next
+        AddHandler grid.MouseDown, Sub() grid.Focus()
+        Return grid
+    End Function
+
+    ''' <summary>The rows the user filled in, once the edit in progress is ended: neither the new row nor a row left blank.</summary>
+    Protected Shared Function FilledRows(grid As DataGridView) As List(Of DataGridViewRow)
+        grid.EndEdit()
+        Return grid.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow AndAlso r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) CellText(c) <> "")).ToList()
+    End Function
+
+    ''' <summary>The cell's value as trimmed text, "" when blank.</summary>
+    Protected Shared Function CellText(cell As DataGridViewCell) As String
+        Return Convert.ToString(cell.Value).Trim()
     End Function
 End Class

@@ -7,8 +7,7 @@ Public Class xCNC100110
     Private Config As CLS_CancelacionConfig_Info
     Private ReadOnly AutomaticCheckBox As New CheckBox With {.Text = "Cancelaciones automáticas habilitadas", .AutoSize = True}
     Private ReadOnly Numbers As New Dictionary(Of String, NumericUpDown)
-    Private ReadOnly HoursGrid As DataGridView = NewGrid()
-    Private Hours As ComponentModel.BindingList(Of CancelacionConfigDailyHours)
+    Private ReadOnly HoursGrid As DataGridView = NewGrid("Hour")
 
     Public Sub New()
         MyBase.New("xCNC100110", "Cancelaciones automáticas")
@@ -35,12 +34,15 @@ Public Class xCNC100110
             Numbers("TimeAttemp").Value = .TimeAttemp
             Numbers("AfterHour").Value = .AfterHour
         End With
-        Hours = New ComponentModel.BindingList(Of CancelacionConfigDailyHours)(Config.DailyHours)
-        HoursGrid.DataSource = Hours
+        HoursGrid.Rows.Clear()
+        For Each daily In Config.DailyHours
+            HoursGrid.Rows.Add(daily.Hour.ToString())
+        Next
     End Sub
 
     Protected Overrides Sub SaveData()
-        If Hours.Any(Function(h) h.Hour < 0 OrElse h.Hour > 23) Then Throw New Exception("Las horas deben estar entre 0 y 23.")
+        Dim hours = FilledRows(HoursGrid).Select(Function(r) CInt(CellText(r.Cells("Hour")))).ToList()
+        If hours.Any(Function(h) h < 0 OrElse h > 23) Then Throw New Exception("Las horas deben estar entre 0 y 23.")
         With Config.GeneralConfig
             .AutomaticEnabled = AutomaticCheckBox.Checked
             .TimeInterval = CInt(Numbers("TimeInterval").Value)
@@ -48,7 +50,7 @@ Public Class xCNC100110
             .TimeAttemp = CInt(Numbers("TimeAttemp").Value)
             .AfterHour = CInt(Numbers("AfterHour").Value)
         End With
-        Config.DailyHours = Hours.GroupBy(Function(h) h.Hour).Select(Function(g) g.First()).OrderBy(Function(h) h.Hour).ToList()
+        Config.DailyHours = hours.Distinct().OrderBy(Function(h) h).Select(Function(h) New CancelacionConfigDailyHours With {.Hour = h}).ToList()
         Config.SaveToFile(ConfigFileName)
         LoadData()
     End Sub

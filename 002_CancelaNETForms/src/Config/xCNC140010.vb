@@ -7,8 +7,7 @@ Public Class xCNC140010
     Private Config As CLS_CancelacionConfig_Info
     Private ReadOnly GeneralPropertyGrid As New PropertyGrid With {.Dock = DockStyle.Fill, .ToolbarVisible = False, .PropertySort = PropertySort.Alphabetical}
     Private ReadOnly EmailPropertyGrid As New PropertyGrid With {.Dock = DockStyle.Fill, .ToolbarVisible = False, .PropertySort = PropertySort.Alphabetical}
-    Private ReadOnly ProjectsGrid As DataGridView = NewGrid()
-    Private Projects As ComponentModel.BindingList(Of CancelacionConfigProjectsConfig)
+    Private ReadOnly ProjectsGrid As DataGridView = NewGrid("RFC", "ProjectId")
 
     Public Sub New()
         MyBase.New("xCNC140010", "Configuración general")
@@ -25,12 +24,14 @@ Public Class xCNC140010
         Config = LoadConfig()
         GeneralPropertyGrid.SelectedObject = Config.GeneralConfig
         EmailPropertyGrid.SelectedObject = Config.EmailConfig
-        Projects = New ComponentModel.BindingList(Of CancelacionConfigProjectsConfig)(Config.ProjectsConfig)
-        ProjectsGrid.DataSource = Projects
+        ProjectsGrid.Rows.Clear()
+        For Each project In Config.ProjectsConfig
+            ProjectsGrid.Rows.Add(project.RFC, project.ProjectId)
+        Next
     End Sub
 
     Protected Overrides Sub SaveData()
-        Config.ProjectsConfig = Projects.Where(Function(p) Not String.IsNullOrWhiteSpace(p.RFC)).ToList()
+        Config.ProjectsConfig = FilledRows(ProjectsGrid).Where(Function(r) CellText(r.Cells("RFC")) <> "").Select(Function(r) New CancelacionConfigProjectsConfig With {.RFC = CellText(r.Cells("RFC")), .ProjectId = CInt(Val(CellText(r.Cells("ProjectId"))))}).ToList()
         Config.SaveToFile(ConfigFileName)
         LoadData()
     End Sub
