@@ -218,7 +218,7 @@ Partial Public Class CancelacionMonitorForm
         If companiaInfo Is Nothing Then Throw New Exception("No se encuentra la configuración de la Empresa, primero debe configurar su RFC")
         CancelacionConfigInfo.ProjectsConfig = New List(Of CancelacionConfigProjectsConfig)
         CancelacionConfigInfo.ProjectsConfig.Add(New CancelacionConfigProjectsConfig With {.RFC = companiaInfo.Rfc, .ProjectId = CInt(LORVAVEX.PROCNASA.[GLOBAL].CONFIG.ProjectCode)})
-        CancelacionConfigInfo = CancelacionConfigInfo.LoadOrSaveFromFile("CancelacionConfig.xml")
+        CancelacionConfigInfo = CancelacionConfigInfo.LoadOrSaveFromFile(String.Format("CancelacionConfig_{0}.xml", LORVAVEX.PROCNASA.[GLOBAL].CONFIG.ProjectCode))
         If Not CancelacionConfigInfo.ProjectsConfig.Count > 1 Then
             CancelacionConfigInfo.ProjectsConfig.Clear()
             CancelacionConfigInfo.ProjectsConfig.Add(New CancelacionConfigProjectsConfig With {.RFC = companiaInfo.Rfc, .ProjectId = CInt(LORVAVEX.PROCNASA.[GLOBAL].CONFIG.ProjectCode)})

@@ -255,7 +255,7 @@ Partial Public Class PendingCancellationsForm
     CancelacionConfigInfo.ProjectsConfig = New List(Of Satelites.CancelaNET.EntityObjects.CancelacionConfigProjectsConfig)
     CancelacionConfigInfo.ProjectsConfig.Add(New Satelites.CancelaNET.EntityObjects.CancelacionConfigProjectsConfig() With {.RFC = cCnsf.RFC, .ProjectId = CInt(LORVAVEX.PROCNASA.GLOBAL.CONFIG.ProjectCode)})
 
-    CancelacionConfigInfo = CancelacionConfigInfo.LoadOrSaveFromFile("CancelacionConfig.xml")
+    CancelacionConfigInfo = CancelacionConfigInfo.LoadOrSaveFromFile(String.Format("CancelacionConfig_{0}.xml", LORVAVEX.PROCNASA.GLOBAL.CONFIG.ProjectCode))
 
     ' A file with one entry or none is replaced by the current company and project. Only files
     ' listing two or more companies keep their own entries.
