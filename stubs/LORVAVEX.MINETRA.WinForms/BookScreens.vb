@@ -87,6 +87,7 @@ Namespace LORVAVEX.MINETRA.WinForms.eBook
         Private Sub SaveRows()
             If table Is Nothing Then Return
             Grid.EndEdit()
+            BindingContext(table).EndCurrentEdit()
             Try
                 Dim user = If([GLOBAL].gUsuario Is Nothing, "", [GLOBAL].gUsuario.Login)
                 Dim count = 0
