@@ -37,7 +37,7 @@ Public Class MenuOptionTests
         Return seen
     End Function
 
-    Private Shared Function Descendants(c As Control) As IEnumerable(Of Control)
+    Friend Shared Function Descendants(c As Control) As IEnumerable(Of Control)
         Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(Descendants(x)))
     End Function
 
