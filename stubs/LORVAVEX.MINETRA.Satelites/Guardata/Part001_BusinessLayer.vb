@@ -87,9 +87,20 @@ Namespace LORVAVEX.MINETRA.Satelites.Guardata.Core.BusinessLayer
             Return name
         End Function
 
-        ''' <summary>The invoices of the month loaded on the session (#TEMP_MAESTRA) with their balances.</summary>
+        ''' <summary>
+        ''' The invoices of the month loaded on the session (#TEMP_MAESTRA) with their balances: what their
+        ''' payments (#TEMP_PAGOSTODOS) and credit notes (#TEMP_NOTASTODOS) paid, and what is left of the Total.
+        ''' </summary>
         Public Overridable Function GetDtTotalesCalculado(Connection As SqlClient.SqlConnection) As DataTable
-            Return SqlHelper.ExecuteDatatable("SELECT * FROM #TEMP_MAESTRA ORDER BY FechaTimbrado", Connection, 900)
+            Dim cad_sql As New System.Text.StringBuilder
+            cad_sql.AppendLine("SELECT M.*, ISNULL(P.TotalDePagos, 0) AS TotalDePagos, ISNULL(N.TotalDeNotas, 0) AS TotalDeNotas,")
+            cad_sql.AppendLine("ISNULL(P.TotalDePagos, 0) + ISNULL(N.TotalDeNotas, 0) AS TotalPagado,")
+            cad_sql.AppendLine("M.Total - ISNULL(P.TotalDePagos, 0) - ISNULL(N.TotalDeNotas, 0) AS Saldo")
+            cad_sql.AppendLine("FROM #TEMP_MAESTRA M")
+            cad_sql.AppendLine("LEFT OUTER JOIN (SELECT UUIDDoctoRel, SUM(ImportePagado) AS TotalDePagos FROM #TEMP_PAGOSTODOS GROUP BY UUIDDoctoRel) P ON P.UUIDDoctoRel = M.uuid")
+            cad_sql.AppendLine("LEFT OUTER JOIN (SELECT UUIDDoctoRelNC, SUM(ImporteNCPagado) AS TotalDeNotas FROM #TEMP_NOTASTODOS GROUP BY UUIDDoctoRelNC) N ON N.UUIDDoctoRelNC = M.uuid")
+            cad_sql.AppendLine("ORDER BY M.FechaTimbrado")
+            Return SqlHelper.ExecuteDatatable(cad_sql.ToString, Connection, 900)
         End Function
 
         ''' <summary>The CFDI with that UUID read through the given column names, or Nothing.</summary>
