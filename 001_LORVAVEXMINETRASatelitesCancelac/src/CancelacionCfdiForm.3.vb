@@ -441,10 +441,12 @@ Partial Public Class CancelacionCfdiForm
 
                 End If
 
-                cancelaResponse.CodigoEstatus = CfdiStatusInfo.CodigoEstatus
-                cancelaResponse.EsCancelable = CfdiStatusInfo.EsCancelable
-                cancelaResponse.Estatus = CfdiStatusInfo.Estado
-                cancelaResponse.EstatusCancelacion = CfdiStatusInfo.EstatusCancelacion
+                If CfdiStatusInfo IsNot Nothing Then
+                    cancelaResponse.CodigoEstatus = CfdiStatusInfo.CodigoEstatus
+                    cancelaResponse.EsCancelable = CfdiStatusInfo.EsCancelable
+                    cancelaResponse.Estatus = CfdiStatusInfo.Estado
+                    cancelaResponse.EstatusCancelacion = CfdiStatusInfo.EstatusCancelacion
+                End If
 
             End If
 
@@ -520,7 +522,7 @@ Partial Public Class CancelacionCfdiForm
                 Throw New Exception(String.Format("El comprobante Serie: {0} Folio: {1} No es cancelable. Primero cancele los documentos relacionados.", gMaestraInfo.Serie, gMaestraInfo.Folio))
             End If
 
-            Return (CfdiStatusInfo.Estado.ToUpper() = "CANCELADO")
+            Return (CfdiStatusInfo IsNot Nothing AndAlso CfdiStatusInfo.Estado.ToUpper() = "CANCELADO")
 
         Catch ex As Exception
 
