@@ -297,7 +297,7 @@ Partial Public Class CancelacionCfdiForm
                 ' An empty origin means the user lacks the Clientes permission, so no search is
                 ' attempted.
                 If String.IsNullOrEmpty(OrigenlabelControl.Text) Then
-                    Throw New Exception("Para poder visualizar los datos, debe tener el permiso en AuditaNET: \n-Clientes")
+                    Throw New Exception("Para poder visualizar los datos, debe tener el permiso en AuditaNET: " & Environment.NewLine & "-Clientes")
                 End If
                 If (Convert.ToInt32(AnioSpinEdit.EditValue) < 2011) Then
                     Throw New Exception("Debe establecer un año superior al 2010")
@@ -439,9 +439,11 @@ Partial Public Class CancelacionCfdiForm
                     End If
 
 
-                    reportFactura.PerformReport(reportInfo.Id, listOfParameters, 0)
-
-                    serviceQRBAL.DeleteQRCode(tmpQR_gComprobanteTypeId, gmaestraSinXMLinfo.ID)
+                    Try
+                        reportFactura.PerformReport(reportInfo.Id, listOfParameters, 0)
+                    Finally
+                        serviceQRBAL.DeleteQRCode(tmpQR_gComprobanteTypeId, gmaestraSinXMLinfo.ID)
+                    End Try
 
                     ' The selection is cleared only when printing succeeds.
                     TempGridCheckMarkSelection.ClearSelection()
