@@ -77,6 +77,7 @@ Partial Public Class CancelacionCfdiForm
                         Dim cryRpt_Recibo As ReportDocument = CLS_Report.LoadRPT(RPTAbsoluteFilePath_Recibo, Nothing)
                         Dim cryRpt As ReportDocument = CLS_Report.LoadRPT(RPTAbsoluteFilePath, Nothing)
 
+                        Try
                         For i = 0 To TempGridCheckMarkSelection.SelectedCount - 1
                             ' The progress text is 1-based. The third of ten selected rows
                             ' shows "3 de 10".
@@ -143,13 +144,15 @@ Partial Public Class CancelacionCfdiForm
 
                         Next i
 
-                        cryRpt_Recibo.Close()
-                        cryRpt_Recibo.Dispose()
-                        cryRpt_Recibo = Nothing
+                        Finally
+                            cryRpt_Recibo.Close()
+                            cryRpt_Recibo.Dispose()
+                            cryRpt_Recibo = Nothing
 
-                        cryRpt.Close()
-                        cryRpt.Dispose()
-                        cryRpt = Nothing
+                            cryRpt.Close()
+                            cryRpt.Dispose()
+                            cryRpt = Nothing
+                        End Try
 
                         ' The wait form is closed here before the success message appears, so
                         ' the message does not show behind it.
