@@ -216,6 +216,7 @@ Partial Public Class CancelacionCfdiForm
                 If (Not gMaestraRelated Is Nothing) AndAlso (gMaestraRelated.Count > 0) Then
                     Logs(gMaestraInfo.uuid, String.Format("Cancelación de complementos de pagos y documentos relacionados."))
                     waitScreen.SetWaitFormDescription("Verificando documentos relacionados")
+                    Dim RelatedFailed As Boolean = False
                     'Canceelar el pago o nota de credito y modificar los documentos relacionados a que ya no tiene el pago
                     For Each CfdiRowRelated As Guardata.Core.EntityObjects.CLS_gMaestraInfo In gMaestraRelated
                         Dim CFDIStatusRelated As New Facturak.EntityObjects.CLS_CfdiStatusInfo
@@ -234,6 +235,7 @@ Partial Public Class CancelacionCfdiForm
                         ' CFDIResult is not changed here.
                         If (CFDIStatusRelated.EstatusCancelacion.ToUpper() = "EN PROCESO") Then
                             'Se va al continue, si esta en proceso de cancelacion es peligroso cancelar, lo mejor es que se debe de esperar a que se haya cancelado
+                            RelatedFailed = True
                             Continue For
                         Else
                             ' A related document already cancelled at the authority counts as
@@ -246,6 +248,7 @@ Partial Public Class CancelacionCfdiForm
                                 'Cancelar Pago o N/C
                                 'Motivos SAT:01-02-03-04
                                 CFDIResult = CancelaCFDI(CfdiRowRelated, LocalGeneralConfigInfo, "02", FolioSustitucionSAT, FolioCancelacionERP, MotivoCancelacionERP, False)
+                                If Not CFDIResult Then RelatedFailed = True
                                 ' Related payments and credit notes are always cancelled with
                                 ' motive "02", whatever motive was chosen for the invoice. The
                                 ' replacement folio and internal data are passed through
@@ -255,8 +258,9 @@ Partial Public Class CancelacionCfdiForm
                             End If
                         End If
                     Next
-                    ' A failure here means either no related document was cancelled or the
-                    ' last one processed failed.
+                    If RelatedFailed Then CFDIResult = False
+                    ' A failure here means either no related document was cancelled or one
+                    ' of them failed or is in process.
                     If Not CFDIResult Then
                         ' If no related document gave a success, the invoice can still go
                         ' ahead when every related document was marked
@@ -311,6 +315,7 @@ Partial Public Class CancelacionCfdiForm
             ' and the search runs again, so the grid shows fresh statuses.
             Me.TempGridCheckMarkSelection.ClearSelection()
             Me.SearchSimpleButton.PerformClick()
+            waitScreen.Dispose()
         End Try
     End Sub
 
@@ -345,6 +350,7 @@ Partial Public Class CancelacionCfdiForm
             SetProgramMessage(String.Empty)
             Cursor = Cursors.Default
             bEnableEvents = True
+            waitScreen.Dispose()
         End Try
     End Sub
 
