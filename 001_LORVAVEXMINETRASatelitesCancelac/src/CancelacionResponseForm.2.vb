@@ -354,6 +354,7 @@ Partial Public Class CancelacionResponseForm
 
                         Dim CancelacionCFDI As New CLS_CancelacionCFDI()
                         InstanceCancelacionCFDI(CancelacionCFDI)
+                        Dim ConsultedUUIDs As List(Of String) = Nothing
 
                         Select Case TipoPendiente
                             Case Facturak.EntityObjects.CLS_FacturasCancelacion_Info.eTipoCancelacion.Facturak_CRONCancelaciones_ToClientes_Reception
@@ -364,9 +365,11 @@ Partial Public Class CancelacionResponseForm
                                                                             UUIDs,
                                                                             RFCClientClaves.Item(proyecto.RFC),
                                                                             True)
+                                    ConsultedUUIDs = LastConsultedUUIDs
                                 End If
                             Case Facturak.EntityObjects.CLS_FacturasCancelacion_Info.eTipoCancelacion.Facturak_CRONCancelaciones_fromProveedores_Sender
                                 CancelacionCFDI.ConsultarRespuestasPendientesAProveedores(UUIDs, True)
+                                ConsultedUUIDs = CancelacionCFDI.LastConsultedUUIDs
                                 'Verificar si hay Facturas que CANCELARON y actualizar las fechas de cancelación
                                 If String.IsNullOrEmpty(CancelacionConfigInfo.GeneralConfig.DataSource) Then
                                     CancelacionCFDI.AutoCompletarInformacionComprobantes()
@@ -378,8 +381,8 @@ Partial Public Class CancelacionResponseForm
 
                         ' The UUIDs consulted for this project are merged under the project's
                         ' RFC, skipping ones already tracked.
-                        If CancelacionCFDI.LastConsultedUUIDs IsNot Nothing Then
-                            For Each LastConsultedUUID As String In CancelacionCFDI.LastConsultedUUIDs
+                        If ConsultedUUIDs IsNot Nothing Then
+                            For Each LastConsultedUUID As String In ConsultedUUIDs
                                 If LoadedUUIDsDictionary.ContainsKey(proyecto.RFC) Then
                                     If Not LoadedUUIDsDictionary.Item(proyecto.RFC).Contains(LastConsultedUUID) Then
                                         LoadedUUIDsDictionary.Item(proyecto.RFC).Add(LastConsultedUUID)
