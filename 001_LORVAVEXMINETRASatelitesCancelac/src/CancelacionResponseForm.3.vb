@@ -71,9 +71,10 @@ Partial Public Class CancelacionResponseForm
                 ' it.
                 If splashForm.IsSplashFormVisible Then splashForm.CloseWaitForm()
 
-                Dim comprobanteForm As New eFacturasWinForms.ComprobanteXmlForm(New CLS_ComprobanteInfo With {.CFDXML = xml})
-                comprobanteForm.StartPosition = FormStartPosition.CenterParent
-                comprobanteForm.ShowDialog()
+                Using comprobanteForm As New eFacturasWinForms.ComprobanteXmlForm(New CLS_ComprobanteInfo With {.CFDXML = xml})
+                    comprobanteForm.StartPosition = FormStartPosition.CenterParent
+                    comprobanteForm.ShowDialog()
+                End Using
             Catch ex As Exception
                 If splashForm.IsSplashFormVisible Then splashForm.CloseWaitForm()
                 ' The handler name in the text shows which action failed.
@@ -137,9 +138,10 @@ Partial Public Class CancelacionResponseForm
 
                 Dim xml As String = MOD_Funciones.GetAcuseCancelado(projects, UUID, ComprobanteBookId, If(Me.TipoPendiente = CLS_FacturasCancelacion_Info.eTipoCancelacion.Emitidas, MOD_Funciones.eCFDModules.Guardata, MOD_Funciones.eCFDModules.ValidaNet), True)
                 If splashForm.IsSplashFormVisible Then splashForm.CloseWaitForm()
-                Dim comprobanteForm As New eFacturasWinForms.ComprobanteXmlForm(New CLS_ComprobanteInfo With {.CFDXML = xml})
-                comprobanteForm.StartPosition = FormStartPosition.CenterParent
-                comprobanteForm.ShowDialog()
+                Using comprobanteForm As New eFacturasWinForms.ComprobanteXmlForm(New CLS_ComprobanteInfo With {.CFDXML = xml})
+                    comprobanteForm.StartPosition = FormStartPosition.CenterParent
+                    comprobanteForm.ShowDialog()
+                End Using
             Catch ex As Exception
                 If splashForm.IsSplashFormVisible Then splashForm.CloseWaitForm()
                 MessageBox.Show($"VerAcuseXmlBarButtonItem_ItemClick: {ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -225,7 +227,7 @@ Partial Public Class CancelacionResponseForm
                 If String.IsNullOrWhiteSpace(supplierEmail) Then supplierEmail = LoadSupplierEmail(pendienteCancelacionInfo.RFCEmisor)
                 Dim QuestionMssg As String = $"¿ACEPTAR la cancelación del comprobante [Serie: {pendienteCancelacionInfo.FolioSerie}] [Folio: {pendienteCancelacionInfo.FolioNumber}] [Proveedor: {pendienteCancelacionInfo.RFCEmisor}]?"
 
-                Dim respuestaForm As New CancelacionRespuestaForm With {
+                Using respuestaForm As New CancelacionRespuestaForm With {
                     .Email = supplierEmail,
                     .QuestionMssg = QuestionMssg
                 }
@@ -274,6 +276,7 @@ Partial Public Class CancelacionResponseForm
                         MessageBox.Show($"Proceso finalizado, sin embargo ocurrieron algunos errores: {errors}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     End If
                 End If
+                End Using
             Catch ex As Exception
                 If splashForm.IsSplashFormVisible Then splashForm.CloseWaitForm()
                 MessageBox.Show($"{ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -351,7 +354,7 @@ Partial Public Class CancelacionResponseForm
                 If String.IsNullOrWhiteSpace(supplierEmail) Then supplierEmail = LoadSupplierEmail(pendienteCancelacionInfo.RFCEmisor)
                 Dim QuestionMssg As String = $"¿RECHAZAR la cancelación del comprobante [Serie: {pendienteCancelacionInfo.FolioSerie}] [Folio: {pendienteCancelacionInfo.FolioNumber}] [Proveedor: {pendienteCancelacionInfo.RFCEmisor}]?"
 
-                Dim respuestaForm As New CancelacionRespuestaForm With {
+                Using respuestaForm As New CancelacionRespuestaForm With {
                     .Email = supplierEmail,
                     .QuestionMssg = QuestionMssg
                 }
@@ -392,6 +395,7 @@ Partial Public Class CancelacionResponseForm
                         MessageBox.Show($"Proceso finalizado, sin embargo ocurrieron algunos errores: {errors}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     End If
                 End If
+                End Using
             Catch ex As Exception
                 If splashForm.IsSplashFormVisible Then splashForm.CloseWaitForm()
                 MessageBox.Show($"{ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
