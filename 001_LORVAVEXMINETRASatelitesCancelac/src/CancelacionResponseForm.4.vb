@@ -136,7 +136,9 @@ Partial Public Class CancelacionResponseForm
                 ' This switches the global connection settings. It must run before the BAL below
                 ' is created and before the config is loaded, so both read this project's
                 ' databases.
-                ChangeConfig99Connection(proC.ProjectId)
+                If ChangeConfig99Connection(proC.ProjectId) = False AndAlso proC.ProjectId <> PROCNASA.GLOBAL.CONFIG.ProjectCode Then
+                    Throw New Exception($"No se pudo cambiar la conexión al proyecto: {proC.ProjectId}, revisar el XML de configuración del monitor.")
+                End If
 
                 Dim PendientesBAL As New CLS_FacturasCancelacion_BAL()
                 Dim PendientesTB As DataTable = Nothing
