@@ -77,6 +77,9 @@ Partial Public Class CancelacionResponseForm
 
                         EmisorSettings = New CLS_GeneralConfigBAL
                         GC = EmisorSettings.LoadGeneralConfiguracion()
+                        ' Set only once the switch and the objects succeed, so after a failure the
+                        ' next row of that receptor tries them again.
+                        LastRFCReceptor = LastRFCEmisor
                     End If
 
                     Dim CancelacionInfo As CLS_FacturasCancelacion_Info = m_CancelacionBAL.GetCancelacionInfo(dr("UUID".ToUpper).ToString)
@@ -194,10 +197,6 @@ Partial Public Class CancelacionResponseForm
                         .Obj = dr,
                         .StrValue = ex.Message
                     })
-                Finally
-                    ' Runs even when the row failed. The next row of the same receptor then does
-                    ' not switch the connection or recreate the business objects again.
-                    LastRFCReceptor = LastRFCEmisor
                 End Try
             Next
 
@@ -455,7 +454,7 @@ Partial Public Class CancelacionResponseForm
                 ComprobanteInfo.FolioCancelacion = FolioNumber
                 ' If PAC does not name an ePSECFDI member, TryParse leaves PSECFDICAN at the
                 ' enum's default value.
-                [Enum].TryParse(Of CLS_GeneralConfigInfo.ePSECFDI)(CFDLib_CfdiStatusInfo.PAC, ComprobanteInfo.PSECFDICAN)
+                If CFDLib_CfdiStatusInfo IsNot Nothing Then [Enum].TryParse(Of CLS_GeneralConfigInfo.ePSECFDI)(CFDLib_CfdiStatusInfo.PAC, ComprobanteInfo.PSECFDICAN)
             Else
                 SerieInfo = m_SerieBAL.GetSerieFolio("CONS", 0, SqlCommandWith, False)
                 FolioNumber = SerieInfo.NextFolio
@@ -472,7 +471,7 @@ Partial Public Class CancelacionResponseForm
                 .UUID_ = CancelacionInfo.UUID
                 .FolioSerie_ = SerieInfo.Serie
                 .FolioNumber_ = FolioNumber
-                [Enum].TryParse(Of CLS_GeneralConfigInfo.ePSECFDI)(CFDLib_CfdiStatusInfo.PAC, .PSECFDI_)
+                If CFDLib_CfdiStatusInfo IsNot Nothing Then [Enum].TryParse(Of CLS_GeneralConfigInfo.ePSECFDI)(CFDLib_CfdiStatusInfo.PAC, .PSECFDI_)
             End With
 
             ' Every consultation appends one detail entry, so the history grows with each call.
