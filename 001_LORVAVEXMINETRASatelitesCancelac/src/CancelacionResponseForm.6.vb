@@ -19,6 +19,8 @@ Partial Public Class CancelacionResponseForm
     Inherits eBookGeneralRibbonForm
 
     Private splash As DevExpress.XtraSplashScreen.SplashScreenManager
+    ''' <summary>The UUID whose receipt is being downloaded, opened by OnFinishedView.</summary>
+    Private AcuseUUID As String
 
     Public Function LockBookByUpdate(BookName As String, Id As Integer, transaction As LORVAVEX.PROCNASA.DataAccess.CLS_SqlCommandWithTransaction) As Integer
 
@@ -134,6 +136,7 @@ Partial Public Class CancelacionResponseForm
                             AddHandler ObjBussines.OnError, AddressOf OnError
 
                             SetMessageToSplash("Descargando acuses", "Por favor espere...")
+                            AcuseUUID = UUID
                             ' WaitForFinish is False, so Finally runs right after Start.
                             ' Completion and errors arrive later through the handlers attached
                             ' above.
@@ -186,11 +189,11 @@ Partial Public Class CancelacionResponseForm
     End Sub
 
     Private Sub OnError(sender As Object, e As EventArgs)
-        ' The wait form is closed before the exception is raised, so it does not stay on
+        ' The wait form is closed before the error is shown, so it does not stay on
         ' screen after a failure.
         CloseSplash()
         Dim obj As CLS_SATCancelados = CType(sender, CLS_SATCancelados)
-        Throw New Exception(obj.ErrorMessage)
+        MessageBox.Show(String.Format("OnError: {0}", obj.ErrorMessage), "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     Private Sub OnFinishedView(sender As Object, e As EventArgs)
@@ -199,10 +202,9 @@ Partial Public Class CancelacionResponseForm
 
             CloseSplash()
 
-            ' This reads the row that has focus when the download finishes, not the UUID
-            ' captured when the download started.
-            Dim UUID As String = CType(FacturasGridView.GetRowCellValue(FacturasGridView.FocusedRowHandle, "UUID"), String)
-            OpenFile(UUID)
+            ' This opens the UUID captured when the download started, not the row that has
+            ' focus when it finishes.
+            OpenFile(AcuseUUID)
 
             MessageBox.Show("Finalizado Correctamente", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
