@@ -97,7 +97,7 @@ Public Class InternalCancellationDataForm
             End If
 
             ' Checked on the trimmed text for the 8-4-4-4-12 hex group shape, upper or lower case.
-            If motivoCancelacionButtonEdit.Text = "01" AndAlso Regex.IsMatch(FolioSustitucionTextEdit.Text.Trim, "[a-f0-9A-F]{8}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{12}") = False Then
+            If motivoCancelacionButtonEdit.Text = "01" AndAlso Regex.IsMatch(FolioSustitucionTextEdit.Text.Trim, "^[a-f0-9A-F]{8}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{12}$") = False Then
                 FolioSustitucionTextEdit.Focus()
                 Throw New Exception("El UUID Sustitución no cumple con el patrón requerido.")
             End If
@@ -130,7 +130,7 @@ Public Class InternalCancellationDataForm
                     ' dialog stays open for correction.
                     If FormIsValid() Then
                         motivoCancelacionSAT = motivoCancelacionButtonEdit.Text
-                        uuidSustitucionSAT = FolioSustitucionTextEdit.Text
+                        uuidSustitucionSAT = FolioSustitucionTextEdit.Text.Trim
                         folioCancelacionERP = FolioSAPTextEdit.Text
                         motivoCancelacionERP = ComentarioTextEdit.Text
                     End If
