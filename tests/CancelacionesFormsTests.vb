@@ -109,12 +109,14 @@ Public Class CancelacionesFormsTests
     <InlineData("No Encontrado", "", "NO_ENCONTRADO")>
     <InlineData("Cancelado", "Cancelado sin aceptación", "CANCELADO")>
     Public Sub VerifySAT_StoresTheSatStatusAsVigenteNoEncontradoOrCancelado(estado As String, estatusCancelacion As String, expected As String)
-        If estado <> "No Encontrado" Then Exec(String.Format("INSERT INTO SATCfdiStatus VALUES ('U-1', 'EMI010101AAA', 'REC010101BBB', 116, '{0}', 'Cancelable sin aceptación', '{1}')", estado, estatusCancelacion))
-        Exec("INSERT INTO eFactCancelacion (NUM_DOC, Tipo, UUID, RFCEmisor, RFCReceptor, Total, EstatusCancelacion, FechaSolicitud) VALUES (1, 0, 'U-1', 'EMI010101AAA', 'REC010101BBB', 116, 6, '2026-03-01')")
+        If estado <> "No Encontrado" Then Exec(String.Format("INSERT INTO SATCfdiStatus VALUES ('U-1', 'EKU9003173C9', 'REC010101BBB', 116, '{0}', 'Cancelable sin aceptación', '{1}')", estado, estatusCancelacion))
+        Exec("INSERT INTO eFactCancelacion (NUM_DOC, Tipo, UUID, RFCEmisor, RFCReceptor, Total, EstatusCancelacion, FechaSolicitud) VALUES (1, 0, 'U-1', 'EKU9003173C9', 'REC010101BBB', 116, 6, '2026-03-01')")
         Using form As New xCNR100012 With {._TipoComprobante = 0}
+            form.LoadXMLConfig()
             Dim table As New DataTable()
             table.Columns.Add("UUID")
-            table.Rows.Add("U-1")
+            table.Columns.Add("RFCEmisor")
+            table.Rows.Add("U-1", "EKU9003173C9")
             CType(Member(form, "ComprobantesGridControl"), DevExpress.XtraGrid.GridControl).DataSource = table
 
             Dim shown = AnsweringMessageBoxes(Sub() form.VerifySAT(0))

@@ -36,6 +36,8 @@ Public Class xCNR100012
     ''' XML handlers use their own local splash, which these helpers never touch.
     ''' </summary>
     Private splash As SplashScreenManager
+    ''' <summary>The UUID whose receipt is being downloaded, opened by OnFinishedView.</summary>
+    Private AcuseUUID As String
     ''' <summary>
     ''' Selects which receipt OpenFile looks for: True for the request receipt
     ''' (AcuseCancelacionSolicitud), False for the final one (AcuseCancelacionFinal). The two
@@ -77,7 +79,7 @@ Public Class xCNR100012
                     ' Each pass rewires [GLOBAL].CONFIG to that project's databases. The new
                     ' CLS_FacturasCancelacion_BAL is created only after the switch so that its
                     ' queries go to that project. The return value is not checked, so a project
-                    ' that can't be resolved is queried on whatever connection is current.
+                    ' that isn't found is queried on whatever connection is current.
                     ChangeConfig99Connection(projectcofing.ProjectId)
                     Dim FacturasCancelacionBAL = New Core.BusinessLayer.CLS_FacturasCancelacion_BAL
                     Dim collection As List(Of Core.EntityObjects.CLS_FacturasCancelacion_Info) = New List(Of Core.EntityObjects.CLS_FacturasCancelacion_Info)
@@ -97,8 +99,10 @@ Public Class xCNR100012
                                 ' upper-cased as returned, for example "CANCELADO" or "VIGENTE".
                                 If String.IsNullOrWhiteSpace(cancelacion.Estatus) Then
                                     Dim Status = CLS_ComprobanteBAL.GetCfdiStatus(cancelacion.RFCEmisor, cancelacion.RFCReceptor, cancelacion.Total, cancelacion.UUID)
-                                    cancelacion.Estatus = Status.Estado.ToUpper
-                                    FacturasCancelacionBAL.UpdateEstatusCancelacion(cancelacion)
+                                    If Status IsNot Nothing Then
+                                        cancelacion.Estatus = Status.Estado.ToUpper
+                                        FacturasCancelacionBAL.UpdateEstatusCancelacion(cancelacion)
+                                    End If
                                 End If
                             End If
                             ' Rows from all projects are appended to one list in config order, so
@@ -126,8 +130,10 @@ Public Class xCNR100012
                             Not String.IsNullOrWhiteSpace(cancelacion.UUID) Then
                             If String.IsNullOrWhiteSpace(cancelacion.Estatus) Then
                                 Dim Status = CLS_ComprobanteBAL.GetCfdiStatus(cancelacion.RFCEmisor, cancelacion.RFCReceptor, cancelacion.Total, cancelacion.UUID)
-                                cancelacion.Estatus = Status.Estado.ToUpper
-                                FacturasCancelacionBAL.UpdateEstatusCancelacion(cancelacion)
+                                If Status IsNot Nothing Then
+                                    cancelacion.Estatus = Status.Estado.ToUpper
+                                    FacturasCancelacionBAL.UpdateEstatusCancelacion(cancelacion)
+                                End If
                             End If
                         End If
                     Next
@@ -137,6 +143,7 @@ Public Class xCNR100012
         Catch ex As Exception
             ' Only the message survives, prefixed with the method name, so the caller's message
             ' box shows where it failed.
+            ChangeConfig99Connection(ProjectCode)
             Throw New Exception(String.Format("CargarDatos: {0}", ex.Message))
         End Try
     End Function
@@ -144,8 +151,8 @@ Public Class xCNR100012
     ''' <summary>
     ''' Points every connection in [GLOBAL].CONFIG (book, estuder and password databases, license
     ''' data and ProjectCode) at the given project. It returns True only when a project with Id &gt;
-    ''' 0 was found. A ProjectId of 0 or less, a missing project, or any exception returns False and
-    ''' leaves the settings as they were before the failing step.
+    ''' 0 was found. A ProjectId of 0 or less or a missing project returns False and leaves the
+    ''' settings as they were; any exception is passed on to the caller.
     ''' </summary>
     Public Function ChangeConfig99Connection(ProjectId As Integer) As Boolean
         Try
@@ -186,8 +193,8 @@ Public Class xCNR100012
             Else
                 'Si llega hasta acá podemos mostrar un mensaje, pero se dejará sin funcionar por ahora.
             End If
-        Catch
-            'Deja de intentar la conexión
+        Catch ex As Exception
+            Throw New Exception(String.Format("ChangeConfig99Connection: {0}", ex.Message))
         End Try
         Return False
     End Function
@@ -431,13 +438,14 @@ Public Class xCNR100012
                 End If
 
                 ' Returns to the project saved by the last search. An exception before this line
-                ' skips it, and the connection then stays on the invoice's project.
+                ' skips it, and Finally then returns the connection to that project.
                 ChangeConfig99Connection(ProjectCode)
                 Me.ComprobantesGridView.ClearSelection()
             End If
         Catch ex As Exception
             MessageBox.Show(String.Format("PDFBarButtonItem_ItemClick: {0}", ex.Message), "Informacion", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Finally
+            If CType([GLOBAL].CONFIG.ProjectCode, Integer) <> ProjectCode Then ChangeConfig99Connection(ProjectCode)
             bEnableEvents = True
             Me.Cursor = Cursors.Default
             SetProgramMessage(String.Empty)
@@ -662,6 +670,7 @@ Public Class xCNR100012
                                 AddHandler satCancelados.OnError, AddressOf OnError
                             End With
                             SetMessageToSplash("Descargando acuses", "Por favor espere...")
+                            AcuseUUID = UUID
                             satCancelados.Start()
                         End If
                     End If
@@ -750,14 +759,14 @@ Public Class xCNR100012
                     End If
                 End If
             End If
-            bEnableEvents = True
-            Me.Cursor = Cursors.Default
         Catch ex As Exception
             MessageBox.Show(String.Format("ShowAcuses:{0}", ex.Message), "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Finally
             ' The shared splash is closed and disposed on every exit, so the next
             ' SetMessageToSplash call creates a new one.
             CloseSplash()
+            bEnableEvents = True
+            Me.Cursor = Cursors.Default
         End Try
     End Sub
 
@@ -828,8 +837,8 @@ Public Class xCNR100012
     Private Sub OnError(sender As Object, e As EventArgs)
         CloseSplash()
         ' The splash is closed first so it doesn't stay on screen. The component's ErrorMessage is
-        ' then raised to whatever fired OnError.
-        Throw New Exception(CType(sender, CLS_SATCancelados).ErrorMessage)
+        ' then shown to the user.
+        MessageBox.Show(String.Format("OnError: {0}", CType(sender, CLS_SATCancelados).ErrorMessage), "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     Private Sub OnFinished(sender As Object, e As EventArgs)
@@ -844,9 +853,9 @@ Public Class xCNR100012
     Private Sub OnFinishedView(sender As Object, e As EventArgs)
         Try
             CloseSplash()
-            ' This runs when the download ends and reads the focused row at that moment. The
-            ' focused row must still be the one the download was started for.
-            OpenFile(CType(Me.ComprobantesGridView.GetRowCellValue(Me.ComprobantesGridView.FocusedRowHandle, "UUID"), String), False)
+            ' This opens the UUID captured when the download started, not the row that has
+            ' focus when it finishes.
+            OpenFile(AcuseUUID, False)
 
             MessageBox.Show("Finalizado Correctamente", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
@@ -924,6 +933,7 @@ Public Class xCNR100012
                                 AddHandler satCancelados.OnError, AddressOf OnError
                             End With
                             SetMessageToSplash("Descargando acuses", "Por favor espere...")
+                            AcuseUUID = UUID
                             satCancelados.Start()
                         End If
                     End If
@@ -981,6 +991,8 @@ Public Class xCNR100012
 
     Public Sub VerifySAT(index As Integer)
         Try
+            Dim RFC = CStr(Me.ComprobantesGridView.GetRowCellValue(index, If(Me.TipoComprobante = 0, "RFCEmisor", "RFCReceptor")))
+            ChangeConfig99ConnectionByRFC(RFC)
             Dim FacturasCancelacionBAL As New CLS_FacturasCancelacion_BAL
             Dim Info As CLS_FacturasCancelacion_Info = FacturasCancelacionBAL.GetCancelacionInfo(CType(Me.ComprobantesGridView.GetRowCellValue(index, "UUID".ToUpper), String))
 
@@ -991,6 +1003,7 @@ Public Class xCNR100012
 
             If String.IsNullOrWhiteSpace(Info.RFCEmisor) OrElse
                 String.IsNullOrWhiteSpace(Info.RFCReceptor) OrElse
+                String.IsNullOrWhiteSpace(Info.Total) OrElse
                 String.IsNullOrWhiteSpace(Info.UUID) Then
                 MessageBox.Show("Es necesario que el comprobante tenga los siguientes datos: RFCEmisor, RFCReceptor, Total, UUID. Verifique e intente nuevamente.", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Exit Sub
@@ -1066,6 +1079,8 @@ Public Class xCNR100012
             End Using
         Catch ex As Exception
             MessageBox.Show(String.Format("VerifySAT: {0}", ex.Message), "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Finally
+            If CType([GLOBAL].CONFIG.ProjectCode, Integer) <> ProjectCode Then ChangeConfig99Connection(ProjectCode)
         End Try
     End Sub
 
