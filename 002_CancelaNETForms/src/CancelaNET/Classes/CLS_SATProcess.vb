@@ -76,7 +76,7 @@ Public Class CLS_SATProcess
 
                     ' The panel being present is not enough. Only this exact style string counts
                     ' as "no results".
-                    If (noResultsShow IsNot Nothing And String.Equals(noResultsShow.Style, "text-align: center; display: inline;")) Then
+                    If (noResultsShow IsNot Nothing AndAlso String.Equals(noResultsShow.Style, "text-align: center; display: inline;")) Then
 
                         LOG("despues de validar si no es vacio noResultsShow y si tiene el estilo")
 
@@ -89,7 +89,7 @@ Public Class CLS_SATProcess
 
                         ' The results panel counts as shown only when its style is exactly
                         ' "display: inline;".
-                        If (showTable IsNot Nothing And String.Equals(showTable.Style, "display: inline;")) Then
+                        If (showTable IsNot Nothing AndAlso String.Equals(showTable.Style, "display: inline;")) Then
 
                             showTable = Nothing
                             Exit While
@@ -141,9 +141,8 @@ Public Class CLS_SATProcess
                                     Else
                                         Dim CellColelction As HtmlElementCollection = cell.GetElementsByTagName("td")
                                         ' Rows that do not have exactly 17 cells are dropped
-                                        ' without notice. Cells 0–2 and 13–14 are not copied, so
-                                        ' EfectodelComprobante and EstatusdeSolicitud stay DBNull.
-                                        If CellColelction IsNot Nothing And CellColelction.Count = 17 Then
+                                        ' without notice. Cells 0–2 are not copied.
+                                        If CellColelction IsNot Nothing AndAlso CellColelction.Count = 17 Then
 
                                             Dim drRow As DataRow = oDt.NewRow()
                                             ' A Nothing InnerText is stored as an empty string.
@@ -157,6 +156,8 @@ Public Class CLS_SATProcess
                                             drRow("FechaSolicitudAceptacionoRechazo") = If(CellColelction(10).InnerText Is Nothing, "", CellColelction(10).InnerText.ToString)
                                             drRow("PACqueCertifico") = If(CellColelction(11).InnerText Is Nothing, "", CellColelction(11).InnerText.ToString)
                                             drRow("Total") = If(CellColelction(12).InnerText Is Nothing, "", CellColelction(12).InnerText.ToString)
+                                            drRow("EfectodelComprobante") = If(CellColelction(13).InnerText Is Nothing, "", CellColelction(13).InnerText.ToString)
+                                            drRow("EstatusdeSolicitud") = If(CellColelction(14).InnerText Is Nothing, "", CellColelction(14).InnerText.ToString)
 
                                             If CellColelction.Count > 14 Then drRow("MotivoCancelacion") = If(CellColelction(15).InnerText Is Nothing, "", CellColelction(15).InnerText.ToString)
                                             If CellColelction.Count > 15 Then drRow("FolioSustitucion") = If(CellColelction(16).InnerText Is Nothing, "", CellColelction(16).InnerText.ToString)
