@@ -102,7 +102,7 @@ Partial Public Class CancelacionMonitorForm
             Dim dtCancelacion As New DataTable
             Dim dtCancelacionD As New DataTable
             For Each ConfigProyect In CancelacionConfigInfo.ProjectsConfig
-                ChangeConfig99Connection(ConfigProyect.ProjectId)
+                If Not ChangeConfig99Connection(ConfigProyect.ProjectId) Then Throw New Exception($"No fue posible conectar con el proyecto configurado con el RFC: {ConfigProyect.RFC}.")
                 Dim facturasBAL As New CLS_FacturasCancelacion_BAL
                 Dim dt As DataTable = Nothing
                 ' With no UUID list, all pending cancellations are loaded for every company.
@@ -286,7 +286,7 @@ Partial Public Class CancelacionMonitorForm
         ' The RFC match is exact and case-sensitive.
         Dim Config = CancelacionConfigInfo.ProjectsConfig.Find(Function(v) v.RFC = RFC)
         If Config IsNot Nothing Then
-            ChangeConfig99Connection(Config.ProjectId)
+            If Not ChangeConfig99Connection(Config.ProjectId) Then Throw New Exception($"No fue posible conectar con el proyecto configurado con el RFC: {RFC}.")
         Else
             ' With several companies, a miss points to the monitor XML. With one company, it means
             ' the invoice belongs to another company.
