@@ -18,17 +18,17 @@ Public Class CancelarComprobantesForm
 
 #Region "Constants"
     ''' <summary>
-    ''' The pattern has no anchors, so IsMatch accepts any text that contains a matching run. The
+    ''' The pattern is anchored, so IsMatch accepts only text that is exactly one matching run. The
     ''' run is 3 or 4 letters (including &amp; and Ñ), two digits, a month 01-12, a day 01-31, two
     ''' letters or digits, then a digit or A. For example, "ABCD850715XY1" splits as ABCD, 85, 07,
     ''' 15, XY, 1.
     ''' </summary>
-    Private Const RFCPattern As String = "[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]"
+    Private Const RFCPattern As String = "^[A-Z&Ñ]{3,4}[0-9]{2}(0[1-9]|1[012])(0[1-9]|[12][0-9]|3[01])[A-Z0-9]{2}[0-9A]$"
     ''' <summary>
-    ''' Hex groups of 8-4-4-4-12 characters, in either case. There are no anchors here either, so
-    ''' surrounding text still matches.
+    ''' Hex groups of 8-4-4-4-12 characters, in either case. This pattern is anchored as well, so
+    ''' surrounding text does not match.
     ''' </summary>
-    Private Const UUIDPattern As String = "[a-f0-9A-F]{8}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{12}"
+    Private Const UUIDPattern As String = "^[a-f0-9A-F]{8}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{4}-[a-f0-9A-F]{12}$"
 #End Region
 #Region "Declarations"
     Private dtDataSource As DataTable
@@ -428,13 +428,13 @@ Public Class CancelarComprobantesForm
         ' only message returned, so presence checks come before format checks.
         GetValidationObservationsFromRow = String.Empty
         Try
-            If String.IsNullOrEmpty(row("FechaEmision")) Then Return "Se requiere ingresar la fecha emision"
-            If String.IsNullOrEmpty(row("FechaTimbrado")) Then Return "Se requiere ingresar la fecha de timbrado"
-            If String.IsNullOrEmpty(row("RFCEmisor")) Then Return "Se requiere ingresar el RFC Emisor"
-            If String.IsNullOrEmpty(row("RFCReceptor")) Then Return "Se requiere ingresar el RFC Receptor"
-            If String.IsNullOrEmpty(row("UUID")) Then Return "Se requiere ingresar el UUID"
-            If String.IsNullOrEmpty(row("Total")) Then Return "Se requiere ingresar el Total"
-            If String.IsNullOrEmpty(row("MotivoSAT")) Then Return "Se requiere ingresar el Motivo de Cancelación"
+            If String.IsNullOrEmpty(row("FechaEmision").ToString) Then Return "Se requiere ingresar la fecha emision"
+            If String.IsNullOrEmpty(row("FechaTimbrado").ToString) Then Return "Se requiere ingresar la fecha de timbrado"
+            If String.IsNullOrEmpty(row("RFCEmisor").ToString) Then Return "Se requiere ingresar el RFC Emisor"
+            If String.IsNullOrEmpty(row("RFCReceptor").ToString) Then Return "Se requiere ingresar el RFC Receptor"
+            If String.IsNullOrEmpty(row("UUID").ToString) Then Return "Se requiere ingresar el UUID"
+            If String.IsNullOrEmpty(row("Total").ToString) Then Return "Se requiere ingresar el Total"
+            If String.IsNullOrEmpty(row("MotivoSAT").ToString) Then Return "Se requiere ingresar el Motivo de Cancelación"
             Dim vDate As DateTime
             ' TryParse uses the current culture's date and number formats, and the same applies to
             ' Total below.
@@ -451,10 +451,10 @@ Public Class CancelarComprobantesForm
             If New String() {"01", "02", "03", "04"}.Contains(CancelationMotive) = False Then Return $"Motivo de cancelación {CancelationMotive} no se encuentra en el catalogo, favor de ingresar un valor de 01, 02, 03 o 04 para MotivoSAT"
             ' Motive 01 requires FolioSustitucion. Here an empty value fails, but whitespace
             ' passes.
-            If CancelationMotive = "01" AndAlso String.IsNullOrEmpty(row("FolioSustitucion")) Then Return "Se requiere ingresar el Folio de Sustitución"
+            If CancelationMotive = "01" AndAlso String.IsNullOrEmpty(row("FolioSustitucion").ToString) Then Return "Se requiere ingresar el Folio de Sustitución"
             ' Any other motive must leave FolioSustitucion blank, and whitespace-only counts as
             ' blank here.
-            If CancelationMotive <> "01" AndAlso Not String.IsNullOrWhiteSpace(row("FolioSustitucion")) Then Return "El folio sustitución solo se requiere cuando la cancelación sea por motivo 01"
+            If CancelationMotive <> "01" AndAlso Not String.IsNullOrWhiteSpace(row("FolioSustitucion").ToString) Then Return "El folio sustitución solo se requiere cuando la cancelación sea por motivo 01"
         Catch ex As Exception
             Throw New Exception(String.Format("GetValidationObservationsFromRow: {0}", ex.Message))
         End Try
