@@ -33,6 +33,8 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
     ''' CloseSplash disposes it.
     ''' </summary>
     Private splash As DevExpress.XtraSplashScreen.SplashScreenManager
+    ''' <summary>The UUID whose receipt is being downloaded, opened by OnFinishedView.</summary>
+    Private AcuseUUID As String
     Private TipoComprobante As Integer
 #End Region
 
@@ -88,10 +90,12 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                             If Not String.IsNullOrWhiteSpace(Comprobante.RFCEmisor) AndAlso Not String.IsNullOrWhiteSpace(Comprobante.RFCReceptor) AndAlso Not String.IsNullOrWhiteSpace(Comprobante.Total) AndAlso Not String.IsNullOrWhiteSpace(Comprobante.UUID) AndAlso String.IsNullOrWhiteSpace(Comprobante.Estatus) Then
                                 Dim Status = CLS_ComprobanteBAL.GetCfdiStatus(Comprobante.RFCEmisor, Comprobante.RFCReceptor, Comprobante.Total, Comprobante.UUID)
                                 ' Estado is saved upper-cased as returned, e.g. "Cancelado"
-                                ' becomes "CANCELADO". If the lookup returns Nothing, this line
-                                ' throws and the whole load fails with a "CargarDatos:" message.
-                                Comprobante.Estatus = Status.Estado.ToUpper
-                                FacturasCancelacionBAL.UpdateEstatusCancelacion(Comprobante)
+                                ' becomes "CANCELADO". If the lookup returns Nothing, the row is
+                                ' left unchecked and is tried again on a later search.
+                                If Status IsNot Nothing Then
+                                    Comprobante.Estatus = Status.Estado.ToUpper
+                                    FacturasCancelacionBAL.UpdateEstatusCancelacion(Comprobante)
+                                End If
                             End If
                             ' Every fetched record is added, checked or not. Per-project lists are
                             ' joined in configuration order.
@@ -111,8 +115,10 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                     For Each Comprobante As CLS_FacturasCancelacion_Info In Listado
                         If Not String.IsNullOrWhiteSpace(Comprobante.RFCEmisor) AndAlso Not String.IsNullOrWhiteSpace(Comprobante.RFCReceptor) AndAlso Not String.IsNullOrWhiteSpace(Comprobante.Total) AndAlso Not String.IsNullOrWhiteSpace(Comprobante.UUID) AndAlso String.IsNullOrWhiteSpace(Comprobante.Estatus) Then
                             Dim Status = CLS_ComprobanteBAL.GetCfdiStatus(Comprobante.RFCEmisor, Comprobante.RFCReceptor, Comprobante.Total, Comprobante.UUID)
-                            Comprobante.Estatus = Status.Estado.ToUpper
-                            FacturasCancelacionBAL.UpdateEstatusCancelacion(Comprobante)
+                            If Status IsNot Nothing Then
+                                Comprobante.Estatus = Status.Estado.ToUpper
+                                FacturasCancelacionBAL.UpdateEstatusCancelacion(Comprobante)
+                            End If
                         End If
                     Next
                 End If
@@ -120,6 +126,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
             End If
 
         Catch ex As Exception
+            ChangeConfig99Connection(ProjectCode)
             Throw New Exception(String.Format("CargarDatos: {0}", ex.Message))
         End Try
     End Function
@@ -127,7 +134,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
     Public Function ChangeConfig99Connection(ProjectId As Integer) As Boolean
         Try
             ' Zero or negative ids return False and leave CONFIG untouched. Any exception below is
-            ' swallowed and also ends in False.
+            ' passed on to the caller.
             If ProjectId > 0 Then
                 Dim licenseInfo As New CoreFoundation.Chk_Net.BusinessLayer.CLS_LicenseServiceProxy
                 licenseInfo.LicenseServiceActive()
@@ -165,7 +172,8 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                     Return True
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            Throw New Exception(String.Format("ChangeConfig99Connection: {0}", ex.Message))
         End Try
         Return False
     End Function
@@ -448,6 +456,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
 
         Catch ex As Exception
             MessageBox.Show(String.Format("PDFBarButtonItem_ItemClick: {0}", ex.Message), "Informacion", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ChangeConfig99Connection(ProjectCode)
         Finally
             bEnableEvents = True
             Me.Cursor = Cursors.Default
@@ -456,6 +465,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
             If splash.IsSplashFormVisible Then
                 splash.CloseWaitForm()
             End If
+            splash.Dispose()
         End Try
     End Sub
 
@@ -546,6 +556,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
             End If
         Catch ex As Exception
             MessageBox.Show(String.Format("XmlBarButtonItem_ItemClick: {0}", ex.Message), "Informacion", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ChangeConfig99Connection(ProjectCode)
         Finally
             bEnableEvents = True
             Me.Cursor = Cursors.Default
@@ -554,6 +565,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
             If splash.IsSplashFormVisible Then
                 splash.CloseWaitForm()
             End If
+            splash.Dispose()
         End Try
     End Sub
 
@@ -642,17 +654,15 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                 End If
 
                 If ComprobantesGridView.GetSelectedRows.Length > 1 Then
-                    ' Two selected handles can be one group row plus its single data row. That
-                    ' pair is accepted; only two data rows are rejected.
-                    If ComprobantesGridView.GetSelectedRows.Length = 2 Then
-                        Dim count As Integer = 0
-                        For Each i As Integer In ComprobantesGridView.GetSelectedRows
-                            count += IIf(ComprobantesGridView.IsGroupRow(i) = False, 1, 0)
-                        Next
-                        If count > 1 Then
-                            MessageBox.Show("Debe seleccionar un solo registro", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                            Exit Sub
-                        End If
+                    ' Group rows selected with a single data row are accepted; two or more data
+                    ' rows are rejected.
+                    Dim count As Integer = 0
+                    For Each i As Integer In ComprobantesGridView.GetSelectedRows
+                        count += IIf(ComprobantesGridView.IsGroupRow(i) = False, 1, 0)
+                    Next
+                    If count > 1 Then
+                        MessageBox.Show("Debe seleccionar un solo registro", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        Exit Sub
                     End If
                 End If
 
@@ -696,6 +706,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                         AddHandler DescargasCanceladas.OnFinished, AddressOf OnFinishedView
                         AddHandler DescargasCanceladas.OnError, AddressOf OnError
                         SetMessageToSplash("Descargando acuses", "Por favor espere...")
+                        AcuseUUID = UUID
                         DescargasCanceladas.Start()
                         Exit Sub
                     End If
@@ -784,11 +795,11 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
 
             End If
 
-            bEnableEvents = True
-            Me.Cursor = Cursors.Default
         Catch ex As Exception
             MessageBox.Show($"SaveAcuseBarButtonItem_ItemClick:{ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Finally
+            bEnableEvents = True
+            Me.Cursor = Cursors.Default
             ' This runs even after OnFinished has closed the form. A second call finds splash set
             ' to Nothing and does nothing.
             CloseSplash()
@@ -827,9 +838,8 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
 
     Private Sub OnError(sender As Object, e As EventArgs)
         CloseSplash()
-        ' The exception is raised inside the downloader's error event and goes back to whatever
-        ' raised it. The wait form is closed first so it does not remain on screen.
-        Throw New Exception(CType(sender, Satelites.CancelaNET.Classes.CLS_SATCancelados).ErrorMessage)
+        ' The wait form is closed first so it does not remain on screen behind the error.
+        MessageBox.Show($"OnError: {CType(sender, Satelites.CancelaNET.Classes.CLS_SATCancelados).ErrorMessage}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     Private Sub OnFinished(sender As Object, e As EventArgs)
@@ -844,9 +854,9 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
     Private Sub OnFinishedView(sender As Object, e As EventArgs)
         Try
             CloseSplash()
-            ' The row is read from the grid focus when the download finishes, not when it started.
-            ' The focus must still be on the clicked invoice for its receipt to open.
-            OpenFile(ComprobantesGridView.GetRowCellValue(ComprobantesGridView.FocusedRowHandle, "UUID"))
+            ' This opens the UUID captured when the download started, not the row that has focus
+            ' when it finishes.
+            OpenFile(AcuseUUID)
             MessageBox.Show("Finalizado Correctamente", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             MessageBox.Show($"OnFinished: {ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -985,6 +995,7 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
             MessageBox.Show($"StatusBarButtonItem_ItemClick: {ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Finally
             bEnableEvents = True
+            ChangeConfig99Connection(ProjectCode)
         End Try
 
     End Sub
