@@ -106,12 +106,12 @@ Public Class CancelledInvoiceAcksForm
             For Each f In Files
                 FacturasCanceladasGridView.AddNewRow()
                 FacturasCanceladasGridView.SetRowCellValue(DevExpress.XtraGrid.GridControl.NewItemRowHandle, FacturasCanceladasGridView.Columns("Archivo"), f)
-                ' FolioFiscal is the text after the first underscore in the full path, minus
+                ' FolioFiscal is the text after the first underscore in the file name, minus
                 ' ".pdf". For example, "C:\Acuses\ACK_ABC123.pdf" gives "ABC123". IndexOf
-                ' searches the whole path, so an underscore in a folder name moves the cut.
+                ' searches only the file name, so folder names do not move the cut.
                 ' With no underscore, IndexOf gives -1, the start becomes 0, and the whole
-                ' path without ".pdf" is shown.
-                FacturasCanceladasGridView.SetRowCellValue(DevExpress.XtraGrid.GridControl.NewItemRowHandle, FacturasCanceladasGridView.Columns("FolioFiscal"), f?.Substring(f.IndexOf("_") + 1)?.Replace(".pdf", ""))
+                ' file name without ".pdf" is shown.
+                FacturasCanceladasGridView.SetRowCellValue(DevExpress.XtraGrid.GridControl.NewItemRowHandle, FacturasCanceladasGridView.Columns("FolioFiscal"), IO.Path.GetFileName(f)?.Substring(IO.Path.GetFileName(f).IndexOf("_") + 1)?.Replace(".pdf", ""))
             Next
         Catch ex As Exception
             Throw New Exception($"LoadFilesInGrid: {ex.Message}")
@@ -241,10 +241,11 @@ Public Class CancelledInvoiceAcksForm
                 Cursor = Cursors.WaitCursor
                 bEnableEvents = False
 
-                Dim FolderDialog As New FolderBrowserDialog
-                If FolderDialog.ShowDialog() = DialogResult.OK Then
-                    PathButtonEdit.Text = FolderDialog.SelectedPath
-                End If
+                Using FolderDialog As New FolderBrowserDialog
+                    If FolderDialog.ShowDialog() = DialogResult.OK Then
+                        PathButtonEdit.Text = FolderDialog.SelectedPath
+                    End If
+                End Using
             Catch ex As Exception
                 MessageBox.Show($"PathButtonEdit_ButtonClick: {ex.Message}", "Información", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Finally
