@@ -77,6 +77,7 @@ Partial Public Class PendingCancellationsForm
                         MsgBAL = New CLS_gMaestraObservaciones_BAL
                         CFGBAL = New CLS_GeneralConfigBAL
                         CFG = CFGBAL.LoadGeneralConfiguracion
+                        RFCReceptorPrevious = RFCReceptor
                     End If
                     ' Each check throws into the per-row catch. The row gets a SETROWMESSAGE and
                     ' the loop goes on with the next row.
@@ -157,10 +158,6 @@ Partial Public Class PendingCancellationsForm
                     Callback.FireEvent(New CLS_BackgroundResponseInfo With {.StepCustom = "UPDATEROW", .Obj = row, .StrValue = MsgEmail, .IntValue = CancelInfo.EstatusCancelacion})
                 Catch ex As Exception
                     Callback.FireEvent(New CLS_BackgroundResponseInfo With {.StepCustom = "SETROWMESSAGE", .Obj = row, .StrValue = ex.Message})
-                Finally
-                    ' Set even when the row failed, so the next row with the same receiver does
-                    ' not trigger a new setup.
-                    RFCReceptorPrevious = RFCReceptor
                 End Try
             Next
             Callback.FireEvent(New CLS_BackgroundResponseInfo With {.StepCustom = "PROGRESS", .MssgGral = "Proceso finalizado", .MssgDet = String.Format("Respondidos {0} de {1}", Responded, Rows.Count), .IntValue = 100})
@@ -206,8 +203,8 @@ Partial Public Class PendingCancellationsForm
 
     Private Function EnviarUUIDAuditaNEt(ProjectID As String, UUIDS As String)
         Try
-            ' Runs the audit tool only for this data source. Any exception is swallowed, so
-            ' callers get no signal that the download failed.
+            ' Runs the audit tool only for this data source. Any exception hides the splash and
+            ' is shown to the user.
             If CancelacionConfigInfo.GeneralConfig.DataSource = "Auditanet" Then
                 SplashDownloadUUID = New LORVAVEX.EVRERA.Controls.CTRL_LoadingSplash(Me, LORVAVEX.EVRERA.Controls.CTRL_LoadingSplash.eLoadingType.CIRCULAR, DevExpress.Utils.HorzAlignment.Center)
                 SplashDownloadUUID.Show("Espere un momento", "Procesando...")
@@ -219,7 +216,7 @@ Partial Public Class PendingCancellationsForm
                 parameter = String.Format("{0} {1} {2} {3} {4}", QuoteArgument(gUsuario.Login), QuoteArgument(gUsuario.Password), "ANED", QuoteArgument(ProjectID), UUIDS)
                 EnviarUUID = String.Empty
 
-                Dim Process As New Process
+                Using Process As New Process
                 Process.StartInfo.FileName = IO.Path.Combine(Application.StartupPath, "AuditaNET.exe")
                 Process.StartInfo.Arguments = parameter
                 Process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
@@ -227,11 +224,14 @@ Partial Public Class PendingCancellationsForm
                 ' Blocks the calling thread until the audit tool exits. The splash stays up
                 ' meanwhile.
                 Process.WaitForExit()
+                End Using
 
                 SplashDownloadUUID.Show("Espere un momento", "Descarga Finalizada....")
                 SplashDownloadUUID.Hide()
             End If
         Catch ex As Exception
+            If SplashDownloadUUID IsNot Nothing Then SplashDownloadUUID.Hide()
+            MessageBox.Show(String.Format("EnviarUUIDAuditaNEt: {0}", ex.Message), "Información", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
     End Function
 
