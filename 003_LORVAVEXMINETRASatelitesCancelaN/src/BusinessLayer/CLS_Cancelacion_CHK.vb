@@ -143,12 +143,14 @@ Public Class CLS_Cancelacion_CHK
                 File.Delete(xmlPath)
             End If
 
-            Dim forFiles As StreamWriter = New StreamWriter(xmlPath)
-            ' The contents come from the embedded resource, so each run replaces any local edits.
-            ' Any error is swallowed, and a failure after the delete leaves no file at all.
-            forFiles.Write(My.Resources.ParametrosCancelaNET)
-            forFiles.Close()
+            Using forFiles As StreamWriter = New StreamWriter(xmlPath)
+                ' The contents come from the embedded resource, so each run replaces any local edits.
+                ' Any error is passed on to the caller, though a failure after the delete leaves no file at all.
+                forFiles.Write(My.Resources.ParametrosCancelaNET)
+                forFiles.Close()
+            End Using
         Catch
+            Throw
         End Try
     End Sub
 
