@@ -316,7 +316,7 @@ Public Class CLS_ComprobantesACancelar_BAL
             .SectionType = "E"c
             .FieldType = "TEXTO"
             .Length = 500
-            .TabIndex = 56
+            .TabIndex = 60
             .FieldName = "FolioSustitucion"
             .Coord_X = 5
             .Coord_Y = 320
