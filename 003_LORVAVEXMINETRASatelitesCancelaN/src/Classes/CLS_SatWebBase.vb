@@ -154,6 +154,13 @@ Namespace Classes
                 HideWebBrowser.Document.InvokeScript("FirmaGenerica")
 
                 'Esperamos la respuesta
+                ' Pumps messages for 5 s so the portal response can load before divError is read.
+                Dim limiteEspera As DateTime = DateTime.Now.AddSeconds(5)
+                Do While DateTime.Now < limiteEspera
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(10)
+                Loop
+
                 Dim divError = HideWebBrowser.Document.GetElementById("divError")
 
                 If divError IsNot Nothing Then
@@ -162,11 +169,6 @@ Namespace Classes
                         Throw New Exception("No se puede acceder al aplicativo porque su E.FIRMA está revocada.")
                     End If
                 End If
-
-                ' Blocks the UI thread for 5 s. Then DoEvents handles the messages queued
-                ' meanwhile.
-                Threading.Thread.Sleep(5000)
-                Application.DoEvents()
 
                 Console.WriteLine("Sesión iniciada correctamente")
             Catch ex As Exception
