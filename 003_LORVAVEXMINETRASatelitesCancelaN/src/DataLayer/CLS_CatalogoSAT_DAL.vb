@@ -38,10 +38,8 @@ Namespace DataLayer
                 Dim HeaderTable As String = dbMaestraDAL.GetHeaderTableName(BookName)
                 Dim sQuery As String = String.Format("select * from {0} where num_doc >= 0", HeaderTable)
                 Dim CVE_BLOQ As String = CStr(BookBAL.GetBook(BookName).Id)
-                ' ParseExact throws a FormatException unless the current culture's short date
-                ' pattern is dd/MM/yyyy. CStr then formats the value again with the current
-                ' culture.
-                Dim FHA_ALTA As String = CStr(Date.ParseExact(Date.Now.ToShortDateString, "dd/MM/yyyy", System.Globalization.DateTimeFormatInfo.InvariantInfo))
+                ' CStr formats today's date with the current culture.
+                Dim FHA_ALTA As String = CStr(Date.Today)
                 ' Runs before Fill, so dtSearch receives only the table's schema and no existing
                 ' rows.
                 TruncateBookTable(BookName)
@@ -118,7 +116,7 @@ Namespace DataLayer
         Private Sub TruncateBookTable(ByVal BookName As String)
             Try
                 Dim TableName As String = dbMaestraDAL.GetHeaderTableName(BookName)
-                Dim Cn As New SqlConnection
+                Using Cn As New SqlConnection
                 If PROCNASA.DataAccess.SqlHelper.CHKConnections Is Nothing OrElse PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook Is Nothing Then
                     Cn.ConnectionString = PROCNASA.[GLOBAL].CONFIG.SystemConnectionString
 
@@ -130,6 +128,7 @@ Namespace DataLayer
                     Dim cmd As New SqlCommand("Truncate table " + TableName, PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook, PROCNASA.DataAccess.SqlHelper.CHKConnections.TransactionEbook)
                     cmd.ExecuteNonQuery()
                 End If
+                End Using
             Catch ex As Exception
                 Throw New Exception(String.Format("TruncateBookTable; {0}", ex.Message))
             End Try
@@ -174,13 +173,14 @@ Namespace DataLayer
                                      "WHERE CVE_BLOQ = @CVE_BLOQ"
 
                 If PROCNASA.DataAccess.SqlHelper.CHKConnections Is Nothing OrElse PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook Is Nothing Then
-                    Dim Cn As New SqlConnection
+                    Using Cn As New SqlConnection
                     Cn.ConnectionString = PROCNASA.[GLOBAL].CONFIG.SystemConnectionString
                     Cn.Open()
                     Dim cmd As New SqlCommand(sSql, Cn)
                     cmd.Parameters.AddWithValue("@CVE_BLOQ", Clave_bloq)
                     cmd.ExecuteNonQuery()
                     Cn.Close()
+                    End Using
                 Else
                     Dim cmd As New SqlCommand(sSql, PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook, PROCNASA.DataAccess.SqlHelper.CHKConnections.TransactionEbook)
                     cmd.Parameters.AddWithValue("@CVE_BLOQ", Clave_bloq)
