@@ -224,9 +224,9 @@ Public Class CLS_gMaestraSAT_DAL
             cad_sql.AppendLine(String.Format("DECLARE @DATEINITIAL AS DATETIME"))
             cad_sql.AppendLine(String.Format("DECLARE @V_UUIDREL AS NVARCHAR(MAX)"))
             cad_sql.AppendLine(String.Format("DECLARE @V_UUID AS NVARCHAR(MAX)"))
-            ' @DATEINITIAL is the first day of Anio/Mes built as text. Mes is not zero-padded, so
-            ' SQL Server must accept that text as a date.
-            cad_sql.AppendLine(String.Format("SET @DATEINITIAL=CAST(CAST({0} AS NVARCHAR(4)) + '-' + CAST({1} AS NVARCHAR(2)) + '-' + '01' AS DATETIME)", Anio, Mes))
+            ' @DATEINITIAL is the first day of Anio/Mes built as yyyymmdd text, which SQL Server
+            ' reads the same way whatever the session's date format.
+            cad_sql.AppendLine(String.Format("SET @DATEINITIAL=CAST('{0:0000}{1:00}01' AS DATETIME)", Anio, Mes))
             ' A relation field of exactly 36 characters is taken as one UUID and copied as is.
             ' Longer fields are comma-separated lists handled by the cursor below, and shorter
             ' ones are dropped. Only relation types '01' and '03' count. Notes stamped on or after
@@ -394,7 +394,7 @@ Public Class CLS_gMaestraSAT_DAL
                     If rsFactura(FieldNames.MetodoDePago) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.MetodoDePago)) Then CFDIInfo.MetodoDePago = Convert.ToString(rsFactura(FieldNames.MetodoDePago))
                     If rsFactura(FieldNames.EstatusSAT) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.EstatusSAT)) Then CFDIInfo.EstatusSAT = Convert.ToString(rsFactura(FieldNames.EstatusSAT))
                     If rsFactura(FieldNames.FechaIniSAT) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.FechaIniSAT)) Then CFDIInfo.FechaIniSAT = Convert.ToDouble(rsFactura(FieldNames.FechaIniSAT))
-                    If rsFactura(FieldNames.FechaCancelacion) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.FechaCancelacion)) Then CFDIInfo.FechaUltSAT = Convert.ToDouble(rsFactura(FieldNames.FechaCancelacion))
+                    If rsFactura(FieldNames.FechaCancelacion) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.FechaCancelacion)) Then CFDIInfo.FechaUltSAT = Convert.ToString(rsFactura(FieldNames.FechaCancelacion))
                     If rsFactura(FieldNames.MontoPago) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.MontoPago)) Then CFDIInfo.MontoPago = Convert.ToDecimal(rsFactura(FieldNames.MontoPago))
                     If rsFactura(FieldNames.FechaCancelacion) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.FechaCancelacion)) Then CFDIInfo.FechaCancelacion = Convert.ToDateTime(rsFactura(FieldNames.FechaCancelacion))
                     If rsFactura(FieldNames.FechaCambioEstatus) IsNot DBNull.Value AndAlso Not String.IsNullOrWhiteSpace(rsFactura(FieldNames.FechaCambioEstatus)) Then CFDIInfo.FechaCambioEstatus = Convert.ToDateTime(rsFactura(FieldNames.FechaCambioEstatus))
@@ -547,7 +547,7 @@ Public Class CLS_gMaestraSAT_DAL
         Try
             Dim bookDAL As New CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA With {.ConnectionString = ConnectionString}
             HeaderTableName = bookDAL.GetHeaderTableName(BookName)
-            If Not String.IsNullOrWhiteSpace(BookName) Then
+            If Not String.IsNullOrWhiteSpace(HeaderTableName) Then
                 Dim sql_command As New Text.StringBuilder
 
                 sql_command.AppendLine(String.Format("UPDATE {0} SET", HeaderTableName))
