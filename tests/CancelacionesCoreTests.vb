@@ -15,6 +15,7 @@ Public Class CancelacionesCoreTests
     <Fact>
     Public Sub GetCFDIByUUID_FindsTheSatRowAndFallsBackToGMaestra()
         Exec(SatRow & "(7, 2026, '03', '2026-03-02 10:00:00', '2026-03-01', 'Emitidas', 'AAA-SAT', 'F', '10', 'EMI010101AAA', 'REC010101BBB', 100, 16, 116, 'I', 1)")
+        Exec("UPDATE gMaestraSAT SET FechaCancelacionSAT = '2026-03-05 09:00:00' WHERE Num_doc = 7")
         Exec("INSERT INTO gMaestra (NUM_DOC, Anio, Mes, FechaTimbrado, FechaFacturacion, Origen, UUID, Serie, Folio, Subtotal, Iva, Total, TipoCambio, Cancelado) VALUES (3, 2025, '12', '2025-12-05', '2025-12-05', 'Recibidas', 'BBB-GM', 'G', '5', 50, 8, 58, 1, 1)")
         Dim dal As New CLS_gMaestraSAT_DAL()
 
@@ -23,6 +24,7 @@ Public Class CancelacionesCoreTests
         Assert.Equal(116.0, sat.Total)
         Assert.Equal("EMI010101AAA", sat.RFCEmisor)
         Assert.Equal(New Date(2026, 3, 2, 10, 0, 0), sat.FechaTimbrado)
+        Assert.Equal(New Date(2026, 3, 5, 9, 0, 0), sat.FechaCancelacion)
 
         Dim plain = dal.GetCFDIByUUID("BBB-GM")
         Assert.Equal(3, plain.ID)

@@ -134,7 +134,8 @@ Public Class CancelacionesFormsTests
         Dim rows = {"FechaEmision|FechaTimbrado|Serie|Folio|RFCEmisor|RFCReceptor|UUID|Total|MotivoSAT|FolioSustitucion",
                     "2026-03-01|2026-03-01|F|1|EKU9003173C9|XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789ab|116|02|",
                     "2026-03-01|2026-03-01|F|2|EKU9003173C9|XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789ac|116|01|",
-                    "2026-03-01|2026-03-01|F|3||XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789ad|116|02|"}
+                    "2026-03-01|2026-03-01|F|3||XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789ad|116|02|",
+                    "2026-03-01|2026-03-01|F|4|EKU9003173C9|XAXX010101000|0a1b2c3d-0000-4abc-8def-0123456789aeX|116|02|"}
         Using wb As New ClosedXML.Excel.XLWorkbook()
             Dim ws = wb.Worksheets.Add("Hoja1")
             For r = 0 To rows.Length - 1
@@ -151,8 +152,8 @@ Public Class CancelacionesFormsTests
 
             Assert.Empty(shown)
             Dim table = CType(CType(Member(form, "DataGridControl"), DevExpress.XtraGrid.GridControl).DataSource, DataTable)
-            Assert.Equal({"", "Se requiere ingresar el Folio de Sustitución", "Se requiere ingresar el RFC Emisor"}, table.Rows.Cast(Of DataRow).Select(Function(r) r("Observaciones").ToString()))
-            Assert.Equal({True, False, False}, table.Rows.Cast(Of DataRow).Select(Function(r) CBool(r("IsValid"))))
+            Assert.Equal({"", "Se requiere ingresar el Folio de Sustitución", "Se requiere ingresar el RFC Emisor", "UUID no valido"}, table.Rows.Cast(Of DataRow).Select(Function(r) r("Observaciones").ToString()))
+            Assert.Equal({True, False, False, False}, table.Rows.Cast(Of DataRow).Select(Function(r) CBool(r("IsValid"))))
         End Using
     End Sub
 End Class
