@@ -367,7 +367,7 @@ Partial Public Class CancelacionCfdiForm
 
             ' Always reads the INVOICEONE credentials, whatever provider is configured. They are
             ' used only by the last case below.
-            Dim pacCrendentials = LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.CLS_PAC_BAL.GetPacCredentials(LORVAVEX.MINETRA.CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI.INVOICEONE)
+            Dim pacCredentials = LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.CLS_PAC_BAL.GetPacCredentials(LORVAVEX.MINETRA.CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI.INVOICEONE)
 
             Try
 
@@ -409,7 +409,7 @@ Partial Public Class CancelacionCfdiForm
 
                         End If
                     Case LORVAVEX.MINETRA.CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI.KONESH, LORVAVEX.MINETRA.CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI.KRFI, LORVAVEX.MINETRA.CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI.PACBOOK_NOMINA, LORVAVEX.MINETRA.CoreFoundation.eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.ePSECFDI.INVOICEONE
-                        cancelaResponse = FacturaHandler.InvoiceOneCancelaCFDI(generalConfigInfo.CFDIEnProduccion, pacCrendentials.Username, pacCrendentials.Password, gMaestraInfo.RFCEmisor, gMaestraInfo.RFCReceptor, gMaestraInfo.Total, gMaestraInfo.uuid, Certificado.PfxFile, Certificado.PfxPassword, motivoCancelacionSAT, uuidSustitucionSAT)
+                        cancelaResponse = FacturaHandler.InvoiceOneCancelaCFDI(generalConfigInfo.CFDIEnProduccion, pacCredentials.Username, pacCredentials.Password, gMaestraInfo.RFCEmisor, gMaestraInfo.RFCReceptor, gMaestraInfo.Total, gMaestraInfo.uuid, Certificado.PfxFile, Certificado.PfxPassword, motivoCancelacionSAT, uuidSustitucionSAT)
 
                 End Select
 

@@ -74,13 +74,13 @@ Public Class xCNR100012
                 Dim Lista As New List(Of Core.EntityObjects.CLS_FacturasCancelacion_Info)
                 ProjectCode = CType([GLOBAL].CONFIG.ProjectCode, Integer)
                 'Se recorre el arreglo de Projectos para comenzar a tener connecion en cada proyecto configurado en el XML.
-                For Each projectcofing As CancelacionConfigProjectsConfig In CancelacionConfigInfo.ProjectsConfig
+                For Each projectConfig As CancelacionConfigProjectsConfig In CancelacionConfigInfo.ProjectsConfig
 
                     ' Each pass rewires [GLOBAL].CONFIG to that project's databases. The new
                     ' CLS_FacturasCancelacion_BAL is created only after the switch so that its
                     ' queries go to that project. The return value is not checked, so a project
                     ' that isn't found is queried on whatever connection is current.
-                    ChangeConfig99Connection(projectcofing.ProjectId)
+                    ChangeConfig99Connection(projectConfig.ProjectId)
                     Dim FacturasCancelacionBAL = New Core.BusinessLayer.CLS_FacturasCancelacion_BAL
                     Dim collection As List(Of Core.EntityObjects.CLS_FacturasCancelacion_Info) = New List(Of Core.EntityObjects.CLS_FacturasCancelacion_Info)
                     collection = FacturasCancelacionBAL.GetComprobantesByRangeDate(firstDay, lastDay, TipoComprobante)
@@ -167,7 +167,6 @@ Public Class xCNR100012
                 If project Is Nothing Then
                     project = LicService.GetProject(ProjectId)
                 End If
-                Dim connectionString As String = String.Empty
                 If Not project Is Nothing Then
                     If project.Id > 0 Then
                         With [GLOBAL].CONFIG

@@ -244,7 +244,6 @@ Partial Public Class CancelacionMonitorForm
                 ' The local project table is tried first, and the license service is used only
                 ' when that lookup finds nothing.
                 If ProjectInfo Is Nothing Then ProjectInfo = licenseProxy.GetProject(ProjectId)
-                Dim projectNmae = String.Empty
                 If ProjectInfo IsNot Nothing AndAlso ProjectInfo.Id > 0 Then
                     With LORVAVEX.PROCNASA.[GLOBAL].CONFIG
                         .DbEstuder = ProjectInfo.EstuderDatabase

@@ -146,7 +146,6 @@ Public Class CancellationReportForm : Inherits eBookGeneralRibbonForm
                 If info Is Nothing Then
                     info = licenseInfo.GetProject(ProjectId)
                 End If
-                Dim msg As String = String.Empty
 
                 If info IsNot Nothing AndAlso info.Id > 0 Then
                     With CONFIG

@@ -139,28 +139,28 @@ Public Class CLS_SATProcess
                                     If contCells = 0 Then
                                         contCells = contCells + 1
                                     Else
-                                        Dim CellColelction As HtmlElementCollection = cell.GetElementsByTagName("td")
+                                        Dim CellCollection As HtmlElementCollection = cell.GetElementsByTagName("td")
                                         ' Rows that do not have exactly 17 cells are dropped
                                         ' without notice. Cells 0–2 are not copied.
-                                        If CellColelction IsNot Nothing AndAlso CellColelction.Count = 17 Then
+                                        If CellCollection IsNot Nothing AndAlso CellCollection.Count = 17 Then
 
                                             Dim drRow As DataRow = oDt.NewRow()
                                             ' A Nothing InnerText is stored as an empty string.
-                                            drRow("FolioFiscal") = If(CellColelction(3).InnerText Is Nothing, "", CellColelction(3).InnerText.ToString)
-                                            drRow("RFCEmisor") = If(CellColelction(4).InnerText Is Nothing, "", CellColelction(4).InnerText.ToString)
-                                            drRow("RazonSocialdelEmisor") = If(CellColelction(5).InnerText Is Nothing, "", CellColelction(5).InnerText.ToString)
-                                            drRow("RFCReceptor") = If(CellColelction(6).InnerText Is Nothing, "", CellColelction(6).InnerText.ToString)
-                                            drRow("RazonSocialdelReceptor") = If(CellColelction(7).InnerText Is Nothing, "", CellColelction(7).InnerText.ToString)
-                                            drRow("FechadeEmision") = If(CellColelction(8).InnerText Is Nothing, "", CellColelction(8).InnerText.ToString)
-                                            drRow("FechadeCertificacion") = If(CellColelction(9).InnerText Is Nothing, "", CellColelction(9).InnerText.ToString)
-                                            drRow("FechaSolicitudAceptacionoRechazo") = If(CellColelction(10).InnerText Is Nothing, "", CellColelction(10).InnerText.ToString)
-                                            drRow("PACqueCertifico") = If(CellColelction(11).InnerText Is Nothing, "", CellColelction(11).InnerText.ToString)
-                                            drRow("Total") = If(CellColelction(12).InnerText Is Nothing, "", CellColelction(12).InnerText.ToString)
-                                            drRow("EfectodelComprobante") = If(CellColelction(13).InnerText Is Nothing, "", CellColelction(13).InnerText.ToString)
-                                            drRow("EstatusdeSolicitud") = If(CellColelction(14).InnerText Is Nothing, "", CellColelction(14).InnerText.ToString)
+                                            drRow("FolioFiscal") = If(CellCollection(3).InnerText Is Nothing, "", CellCollection(3).InnerText.ToString)
+                                            drRow("RFCEmisor") = If(CellCollection(4).InnerText Is Nothing, "", CellCollection(4).InnerText.ToString)
+                                            drRow("RazonSocialdelEmisor") = If(CellCollection(5).InnerText Is Nothing, "", CellCollection(5).InnerText.ToString)
+                                            drRow("RFCReceptor") = If(CellCollection(6).InnerText Is Nothing, "", CellCollection(6).InnerText.ToString)
+                                            drRow("RazonSocialdelReceptor") = If(CellCollection(7).InnerText Is Nothing, "", CellCollection(7).InnerText.ToString)
+                                            drRow("FechadeEmision") = If(CellCollection(8).InnerText Is Nothing, "", CellCollection(8).InnerText.ToString)
+                                            drRow("FechadeCertificacion") = If(CellCollection(9).InnerText Is Nothing, "", CellCollection(9).InnerText.ToString)
+                                            drRow("FechaSolicitudAceptacionoRechazo") = If(CellCollection(10).InnerText Is Nothing, "", CellCollection(10).InnerText.ToString)
+                                            drRow("PACqueCertifico") = If(CellCollection(11).InnerText Is Nothing, "", CellCollection(11).InnerText.ToString)
+                                            drRow("Total") = If(CellCollection(12).InnerText Is Nothing, "", CellCollection(12).InnerText.ToString)
+                                            drRow("EfectodelComprobante") = If(CellCollection(13).InnerText Is Nothing, "", CellCollection(13).InnerText.ToString)
+                                            drRow("EstatusdeSolicitud") = If(CellCollection(14).InnerText Is Nothing, "", CellCollection(14).InnerText.ToString)
 
-                                            If CellColelction.Count > 14 Then drRow("MotivoCancelacion") = If(CellColelction(15).InnerText Is Nothing, "", CellColelction(15).InnerText.ToString)
-                                            If CellColelction.Count > 15 Then drRow("FolioSustitucion") = If(CellColelction(16).InnerText Is Nothing, "", CellColelction(16).InnerText.ToString)
+                                            If CellCollection.Count > 14 Then drRow("MotivoCancelacion") = If(CellCollection(15).InnerText Is Nothing, "", CellCollection(15).InnerText.ToString)
+                                            If CellCollection.Count > 15 Then drRow("FolioSustitucion") = If(CellCollection(16).InnerText Is Nothing, "", CellCollection(16).InnerText.ToString)
 
                                             oDt.Rows.Add(drRow)
 
