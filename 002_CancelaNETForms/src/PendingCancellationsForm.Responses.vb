@@ -217,13 +217,13 @@ Partial Public Class PendingCancellationsForm
                 EnviarUUID = String.Empty
 
                 Using Process As New Process
-                Process.StartInfo.FileName = IO.Path.Combine(Application.StartupPath, "AuditaNET.exe")
-                Process.StartInfo.Arguments = parameter
-                Process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                Process.Start()
-                ' Blocks the calling thread until the audit tool exits. The splash stays up
-                ' meanwhile.
-                Process.WaitForExit()
+                    Process.StartInfo.FileName = IO.Path.Combine(Application.StartupPath, "AuditaNET.exe")
+                    Process.StartInfo.Arguments = parameter
+                    Process.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    Process.Start()
+                    ' Blocks the calling thread until the audit tool exits. The splash stays up
+                    ' meanwhile.
+                    Process.WaitForExit()
                 End Using
 
                 SplashDownloadUUID.Show("Espere un momento", "Descarga Finalizada....")

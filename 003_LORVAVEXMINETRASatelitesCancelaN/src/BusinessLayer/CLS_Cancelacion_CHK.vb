@@ -135,23 +135,18 @@ Public Class CLS_Cancelacion_CHK
     End Function
 
     Private Sub DownloadLocalXmlParameters()
-        Try
-            ' The file goes to the process's current directory, so its location depends on where
-            ' the program was started.
-            Dim xmlPath As String = String.Format("{0}\ParametrosCancelaNET.xml", Environment.CurrentDirectory)
-            If File.Exists(xmlPath) Then
-                File.Delete(xmlPath)
-            End If
+        ' The file goes to the process's current directory, so its location depends on where
+        ' the program was started.
+        Dim xmlPath As String = String.Format("{0}\ParametrosCancelaNET.xml", Environment.CurrentDirectory)
+        If File.Exists(xmlPath) Then
+            File.Delete(xmlPath)
+        End If
 
-            Using forFiles As StreamWriter = New StreamWriter(xmlPath)
-                ' The contents come from the embedded resource, so each run replaces any local edits.
-                ' Any error is passed on to the caller, though a failure after the delete leaves no file at all.
-                forFiles.Write(My.Resources.ParametrosCancelaNET)
-                forFiles.Close()
-            End Using
-        Catch
-            Throw
-        End Try
+        Using forFiles As StreamWriter = New StreamWriter(xmlPath)
+            ' The contents come from the embedded resource, so each run replaces any local edits.
+            ' Any error is passed on to the caller; a failure after the delete leaves no file at all.
+            forFiles.Write(My.Resources.ParametrosCancelaNET)
+        End Using
     End Sub
 
 #Region "Ebook Methods"

@@ -116,19 +116,19 @@ Namespace DataLayer
         Private Sub TruncateBookTable(ByVal BookName As String)
             Try
                 Dim TableName As String = dbMaestraDAL.GetHeaderTableName(BookName)
-                Using Cn As New SqlConnection
                 If PROCNASA.DataAccess.SqlHelper.CHKConnections Is Nothing OrElse PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook Is Nothing Then
-                    Cn.ConnectionString = PROCNASA.[GLOBAL].CONFIG.SystemConnectionString
+                    Using Cn As New SqlConnection
+                        Cn.ConnectionString = PROCNASA.[GLOBAL].CONFIG.SystemConnectionString
 
-                    Cn.Open()
-                    Dim cmd As New SqlCommand("Truncate table " + TableName, Cn)
-                    cmd.ExecuteNonQuery()
-                    Cn.Close()
+                        Cn.Open()
+                        Dim cmd As New SqlCommand("Truncate table " + TableName, Cn)
+                        cmd.ExecuteNonQuery()
+                        Cn.Close()
+                    End Using
                 Else
                     Dim cmd As New SqlCommand("Truncate table " + TableName, PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook, PROCNASA.DataAccess.SqlHelper.CHKConnections.TransactionEbook)
                     cmd.ExecuteNonQuery()
                 End If
-                End Using
             Catch ex As Exception
                 Throw New Exception(String.Format("TruncateBookTable; {0}", ex.Message))
             End Try
@@ -174,12 +174,12 @@ Namespace DataLayer
 
                 If PROCNASA.DataAccess.SqlHelper.CHKConnections Is Nothing OrElse PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook Is Nothing Then
                     Using Cn As New SqlConnection
-                    Cn.ConnectionString = PROCNASA.[GLOBAL].CONFIG.SystemConnectionString
-                    Cn.Open()
-                    Dim cmd As New SqlCommand(sSql, Cn)
-                    cmd.Parameters.AddWithValue("@CVE_BLOQ", Clave_bloq)
-                    cmd.ExecuteNonQuery()
-                    Cn.Close()
+                        Cn.ConnectionString = PROCNASA.[GLOBAL].CONFIG.SystemConnectionString
+                        Cn.Open()
+                        Dim cmd As New SqlCommand(sSql, Cn)
+                        cmd.Parameters.AddWithValue("@CVE_BLOQ", Clave_bloq)
+                        cmd.ExecuteNonQuery()
+                        Cn.Close()
                     End Using
                 Else
                     Dim cmd As New SqlCommand(sSql, PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook, PROCNASA.DataAccess.SqlHelper.CHKConnections.TransactionEbook)
