@@ -98,7 +98,7 @@ Partial Public Class CancelacionCfdiForm
         Dim facturaPathXLS = Path.Combine(appStartupPath, "Factura11.xml")
 
         Dim reciboPathCLI = Path.Combine(appStartupPath, "Recibo11.xml")
-        Dim facturaPathCLI = Path.Combine(appStartupPath, "Factura11.xml")
+        Dim facturaPathCLI = Path.Combine(appStartupPath, "Factura12.xml")
 
         Dim xmlDocument As New XmlDocument
 
@@ -108,14 +108,14 @@ Partial Public Class CancelacionCfdiForm
             ' The layout file is created only on the first run. Later runs restore the cached
             ' file, so a changed resource does not reach machines that already have the file.
             If (Not File.Exists(facturaPathXLS)) Then
-                xmlDocument.LoadXml(My.Resources.FacturaEgreso)
+                xmlDocument.LoadXml(My.Resources.FacturaIngreso)
                 xmlDocument.Save(facturaPathXLS)
 
             End If
             ImportGrid1View.RestoreLayoutFromXml(facturaPathXLS)
         Else
             If (Not File.Exists(facturaPathCLI)) Then
-                xmlDocument.LoadXml(My.Resources.FacturaIngreso)
+                xmlDocument.LoadXml(My.Resources.FacturaEgreso)
                 xmlDocument.Save(facturaPathCLI)
             End If
             ImportGrid1View.RestoreLayoutFromXml(facturaPathCLI)
