@@ -182,12 +182,11 @@ Public Class CLS_SATCancelados
             ' CurrentStep must be set before Navigate, because DocumentCompleted dispatches on it;
             ' every step below keeps the same order.
             CurrentStep = Steps.GoToInitialPage
-            HideWebBrowser.Navigate(Links.MaingPage)
             ' Counts every StartProcess call on this instance, including restarts after a lost
-            ' session. No shown code resets it, so the fourth call throws after its navigation has
-            ' already been issued.
+            ' session. No shown code resets it, so the fourth call throws before it navigates.
             LoginAttempt += 1
             If LoginAttempt > 3 Then Throw New Exception("Se alcanzó el límite de intentos de inicio de sesión")
+            HideWebBrowser.Navigate(Links.MaingPage)
             If WaitForFinish Then
                 If TimeOut > 0 Then
                     WaitToComplete(TimeOut)
@@ -484,7 +483,7 @@ Public Class CLS_SATCancelados
     ''' Splits the head slot in two when the portal reports too many results. A slot starting at 0
     ''' is cut at half its end: (d, 0, 86399) becomes (d, 0, 43200) and (d, 43200, 86399), since
     ''' CInt rounds 43199.5 to the even 43200. A slot starting later is cut at start plus half of
-    ''' start: (d, 43200, 86399) becomes (d, 43200, 64800) and (d, 64800, 86399). The first half
+    ''' its span: (d, 43200, 86399) becomes (d, 43200, 64800) and (d, 64800, 86399). The first half
     ''' replaces the head, so it is searched next.
     ''' </summary>
     Private Sub AddTupleRangeDate()
@@ -497,7 +496,7 @@ Public Class CLS_SATCancelados
                 DateTupleList(0) = Tuple.Create(Of DateTime, Integer, Integer)(DateReference, 0, HalfSeconds)
                 DateTupleList.Insert(1, Tuple.Create(Of DateTime, Integer, Integer)(DateReference, HalfSeconds, LastSeconds))
             Else
-                Dim HalfSeconds = CInt(TupleDate.Item2 / 2)
+                Dim HalfSeconds = CInt((TupleDate.Item3 - TupleDate.Item2) / 2)
                 Dim StartSeconds = TupleDate.Item2
                 Dim LastSeconds = TupleDate.Item3
                 DateTupleList(0) = Tuple.Create(Of DateTime, Integer, Integer)(DateReference, StartSeconds, StartSeconds + HalfSeconds)
@@ -532,8 +531,8 @@ Public Class CLS_SATCancelados
     ''' Reads the result table of the current page, whose id is shared by the issued and received
     ''' pages. For each row it downloads the two receipt PDFs to a temp folder, saves or updates the
     ''' cancellation record, attaches the PDFs and clears the temp files. Column positions follow
-    ''' the portal table: 1 UUID, 2 issuer RFC, 4 receiver RFC, 5 receiver name, 6 emission date, 9
-    ''' total, 10 type, 13 cancellation text, 14 cancellation date.
+    ''' the portal table: 1 UUID, 2 issuer RFC, 3 issuer name, 4 receiver RFC, 5 receiver name, 6
+    ''' emission date, 9 total, 10 type, 13 cancellation text, 14 cancellation date.
     ''' </summary>
     Private Sub DownloadInvoicesFiles()
         Try
@@ -568,12 +567,13 @@ Public Class CLS_SATCancelados
                     ' The link sits inside the script of a nested cell element. The text between
                     ' the page name and the closing quote is cut out first only to test that a
                     ' link exists. The address actually used is the first quoted token of the
-                    ' element's markup. If the page name or the quote is missing, Substring throws
-                    ' and the remaining rows of this table are not processed.
+                    ' element's markup.
                     Dim AceptacionURL As String = TableResult.Children(i)?.Children(0)?.Children(0)?.Children(0)?.Children(0)?.Children(0)?.Children(1)?.InnerHtml?.Trim
                     Dim startAuscessIndex = AceptacionURL.IndexOf("AcuseSolicitudCancelacion.aspx")
                     Dim EndAuscessIndex = AceptacionURL.IndexOf("';")
-                    AceptacionURL = String.Format("{0}/{1}", Links.PortalCFDIBase, AceptacionURL.Substring(startAuscessIndex, EndAuscessIndex - startAuscessIndex))
+                    ' Without the page name or the quote after it no link is there yet: the address
+                    ' stays empty and this receipt is left for a later run.
+                    AceptacionURL = If(startAuscessIndex >= 0 AndAlso EndAuscessIndex > startAuscessIndex, String.Format("{0}/{1}", Links.PortalCFDIBase, AceptacionURL.Substring(startAuscessIndex, EndAuscessIndex - startAuscessIndex)), String.Empty)
                     If Not String.IsNullOrEmpty(AceptacionURL) AndAlso AceptacionURL <> "&nbsp;" Then
                         AceptacionURL = TableResult.Children(i)?.Children(0)?.Children(0)?.Children(0)?.Children(0)?.Children(0)?.Children(1)?.Children(0)?.OuterHtml?.Trim
                         Dim asUrl = String.Format("{0}{1}", Links.PortalCFDIBase, Regex.Match(AceptacionURL, "'([^' ]+)'").Groups(1).Value)
@@ -611,7 +611,7 @@ Public Class CLS_SATCancelados
                         .FechaEmision = Convert.ToDateTime(TableResult.Children(i)?.Children(6)?.InnerText)
                         .FechaCancelacion = Convert.ToDateTime(TableResult.Children(i)?.Children(14)?.InnerText)
                         .Estatus = "Cancelado"
-                        .EmisorRazonSocial = TableResult.Children(i)?.Children(2)?.InnerText
+                        .EmisorRazonSocial = TableResult.Children(i)?.Children(3)?.InnerText
                         .ReceptorRazonSocial = TableResult.Children(i)?.Children(5)?.InnerText
                         .TipoComprobante = TableResult.Children(i)?.Children(10)?.InnerText
                         ' The record is stamped with the initials of the signed-in application
