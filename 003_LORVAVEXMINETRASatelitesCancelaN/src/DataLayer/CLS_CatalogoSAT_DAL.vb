@@ -34,6 +34,10 @@ Namespace DataLayer
 #Region "Public Functions"
 
         Public Function SaveCatalog(ByVal BookName As String, ByVal tb As DataTable) As Integer
+            ' Without the shared eBook connection each step below opens its own, so they are joined
+            ' in one transaction here: a failed insert leaves the existing catalog in place.
+            Dim scope As Transactions.TransactionScope = Nothing
+            If PROCNASA.DataAccess.SqlHelper.CHKConnections Is Nothing OrElse PROCNASA.DataAccess.SqlHelper.CHKConnections.ConnectionEbook Is Nothing Then scope = New Transactions.TransactionScope()
             Try
                 Dim HeaderTable As String = dbMaestraDAL.GetHeaderTableName(BookName)
                 Dim sQuery As String = String.Format("select * from {0} where num_doc >= 0", HeaderTable)
@@ -91,11 +95,14 @@ Namespace DataLayer
 
                 ' Success always returns 1; failures throw with the step's name prefixed to the
                 ' message.
+                scope?.Complete()
                 Return 1
 
             Catch ex As Exception
                 Dim msg As String = String.Format("Save {0}: {1}", BookName, ex.Message)
                 Throw New Exception(String.Format("SaveCatalog: {0}", msg))
+            Finally
+                scope?.Dispose()
             End Try
         End Function
 
